@@ -1,0 +1,39 @@
+using System;
+using System.Threading.Tasks;
+
+namespace SELDELIA.Utilities
+{
+    public static class TaskEx
+    {
+        public static async Task<bool> WaitWhile(Func<bool> condition,
+            int frequency = 25, int timeout = -1, bool throwException = true)
+        {
+            // The condition is polled on the thread pool every frequency milliseconds.
+            var waitTask = Task.Run(async () =>
+            {
+                while (condition()) await Task.Delay(frequency);
+            });
+            object boxed = waitTask;
+            // A timeout of -1 makes Task.Delay wait forever, so only the condition ends the wait.
+            Task t = await Task.WhenAny(waitTask, Task.Delay(timeout));
+            // A reference comparison tells whether the polling task finished before the delay.
+            if (boxed == t) return true;
+            else if (throwException) throw new TimeoutException();
+            else return false;
+        }
+
+        public static async Task<bool> WaitUntil(Func<bool> condition,
+            int frequency = 25, int timeout = -1, bool throwException = true)
+        {
+            var waitTask = Task.Run(async () =>
+            {
+                while (!condition()) await Task.Delay(frequency);
+            });
+            object boxed = waitTask;
+            Task t = await Task.WhenAny(waitTask, Task.Delay(timeout));
+            if (boxed == t) return true;
+            else if (throwException) throw new TimeoutException();
+            else return false;
+        }
+    }
+}
