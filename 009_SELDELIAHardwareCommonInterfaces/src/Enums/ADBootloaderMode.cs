@@ -1,0 +1,7 @@
+namespace SELDELIA.Hardware.Enums
+{
+    public enum ADBootloaderMode
+    {
+        Undefined = 0
+    }
+}

@@ -1,0 +1,7 @@
+namespace SELDELIA.Hardware.Enums
+{
+    public enum CBBusMode
+    {
+        Undefined = 0
+    }
+}

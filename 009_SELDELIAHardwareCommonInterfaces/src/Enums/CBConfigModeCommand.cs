@@ -1,0 +1,7 @@
+namespace SELDELIA.Hardware.Enums
+{
+    public enum CBConfigModeCommand
+    {
+        None = 0
+    }
+}

@@ -1,0 +1,7 @@
+namespace SELDELIA.Hardware.Enums
+{
+    public enum PWMState
+    {
+        OFF = 0
+    }
+}
