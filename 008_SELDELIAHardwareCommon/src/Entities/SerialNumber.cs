@@ -14,7 +14,7 @@ namespace SELDELIA.Hardware.Common.Entities
         {
             SerialNumberString = BitConverter.ToString(bytes).Replace("-", "").ToLower();
             Type = (bytes[0] >> 3) & 0x0F;
-            SubType = bytes[0] & 0x04;
+            SubType = bytes[0] & 0x07;
             BuildDate = Utilities.Utilities.SliceBuildDate(bytes);
             TestingStation = bytes[4] & 0x0F;
         }

@@ -9,10 +9,8 @@ namespace SELDELIA.Hardware.Common.Extensions
         public static string ToString(this IntelHexRecord record)
         {
             string blength = BitConverter.ToString(new byte[] { (byte)record.ByteCount });
-            // BitConverter gives host byte order, which is little-endian on .NET Framework, and
-            // the width depends on the Address type. Intel HEX expects a big-endian 2-byte address
-            // here.
-            string bAddress = BitConverter.ToString(BitConverter.GetBytes(record.Address)).Replace("-", "");
+            // Intel HEX expects a big-endian 2-byte address here.
+            string bAddress = BitConverter.ToString(new byte[] { (byte)(record.Address >> 8), (byte)record.Address }).Replace("-", "");
             string brectype = BitConverter.ToString(new byte[] { (byte)record.RecordType });
             string bdata = BitConverter.ToString(record.Bytes).Replace("-", "");
             string checksum = BitConverter.ToString(new byte[] { (byte)record.CheckSum });
