@@ -2470,7 +2470,7 @@ Public Class VirtualHandset
         End If
 
         ComPortIsOpen = True
-        SyncLock CommunicationLock
+        SyncLock ThreadCommandLock
             ' Commands queued before the port opened are dropped.
             ThreadCommandList.Clear()
         End SyncLock
