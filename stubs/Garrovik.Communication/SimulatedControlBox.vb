@@ -257,15 +257,17 @@ Public Class SimulatedControlBox
     End Function
 
     ''' <summary>
-    ''' Sets a stop at the position, or at the current one when none is given: in the lower half of
-    ''' the limits it is the container stop, in the upper half the shelf stop.
+    ''' Sets a stop at the position, or at the current one when none is given: below the current
+    ''' position it is the container stop, above it the shelf stop; at the current position the lower
+    ''' half of the limits gives the container stop, the upper half the shelf stop.
     ''' </summary>
     Friend Function SetStop(ByVal Group As Integer, ByVal Position As Integer?, ByVal Active As Boolean) As Integer
         SyncLock Me
             If Group < 0 OrElse Group >= GROUPS OrElse (Config(CONTAINER_SHELF_STOPS)(Group * 5 + 4) And 1) = 0 Then Return -2
             Advance()
-            Dim value As Integer = If(Position, CInt(Math.Round(Me.Position(Group))))
-            Dim shelf As Boolean = value * 2 >= GetInt16(LOWER_LIMITS, Group * 2) + GetInt16(UPPER_LIMITS, Group * 2)
+            Dim current As Integer = CInt(Math.Round(Me.Position(Group)))
+            Dim value As Integer = If(Position, current)
+            Dim shelf As Boolean = If(value <> current, value > current, value * 2 >= GetInt16(LOWER_LIMITS, Group * 2) + GetInt16(UPPER_LIMITS, Group * 2))
             Dim flag As Byte = If(shelf, CByte(4), CByte(2))
             SetInt16(CONTAINER_SHELF_STOPS, Group * 5 + If(shelf, 2, 0), value)
             Dim flags As Byte = Config(CONTAINER_SHELF_STOPS)(Group * 5 + 4)

@@ -153,7 +153,7 @@ Public Class clsLDHandsetProtocolOverXCP
         Return Send(Function(b) b.SetMemo(MotorGroup, MemoNumber, Position))
     End Function
 
-    ''' <summary>The box takes a position in the lower half of the range as container stop, else as shelf stop.</summary>
+    ''' <summary>The box takes a position below the current one as container stop, above it as shelf stop.</summary>
     Public Function SendSetContainerShelfStopToPosition(ByVal Position As Integer, ByVal Active As Boolean, ByVal MotorGroup As Integer) As Integer
         Return Send(Function(b) b.SetStop(MotorGroup, Position, Active))
     End Function

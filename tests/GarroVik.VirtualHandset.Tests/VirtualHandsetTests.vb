@@ -108,4 +108,92 @@ Public Class VirtualHandsetTests
         Assert.Equal(0, Handset.AutoMoveToPosition(1100))
         WaitFor(Function() Position() = 1100)
     End Sub
+    <Fact>
+    Public Sub SavesAndWritesMemoryPositions()
+        Assert.Equal(0, Handset.Connect(Port))
+        Assert.Equal(0, Handset.SaveMemoryPosition(VirtualHandset.MemoNumber.Memo4))
+        WaitFor(Function() Settings().MemoryPositions(0)(3) = 1000)
+
+        Dim slots()() As Integer = Enumerable.Range(0, 5).Select(Function(g) Enumerable.Repeat(-1, 6).ToArray()).ToArray()
+        slots(0) = {600, 4000, -1, -1, 5800, 0}
+        Assert.Equal(0, Handset.WriteMemoryPosition(slots))
+        Assert.Equal(New Integer() {600, 4000, -1, 1000, 5800, 0}, Settings().MemoryPositions(0))
+        ' Beyond the box's upper limit (6000) the box refuses; beyond 16 bits the handset does
+        Assert.Equal(-100, Handset.WriteMemoryPosition(VirtualHandset.MotorGroup.MotorGroup1, VirtualHandset.MemoNumber.Memo1, 6001))
+        Assert.Equal(-40, Handset.WriteMemoryPosition(VirtualHandset.MotorGroup.MotorGroup1, VirtualHandset.MemoNumber.Memo1, 40000))
+        Assert.Equal(-30, Handset.WriteMemoryPosition(New Integer()() {slots(0)}))
+        Assert.Equal(600, Settings().MemoryPositions(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub DisplaysHeightWhileMovingAndTheFault()
+        Dim shown As New ConcurrentQueue(Of VirtualHandset.HandsetDisplay)
+        AddHandler Handset.OnUpdateDisplay, Sub(d) shown.Enqueue(d)
+        Assert.Equal(0, Handset.Connect(Port))
+        Assert.Equal("75.0", Settings().CurrentHandsetDisplay(0).DisplayText)
+        Assert.Equal("---", Settings().CurrentHandsetDisplay(1).DisplayText)
+
+        Handset.BeginMove(VirtualHandset.MovingDirection.Upwards)
+        WaitFor(Function() Position() > 1600)
+        Handset.EndMove()
+        ' Heights in cm with one decimal below 100, rising while it moves
+        Dim heights = shown.Select(Function(d) d.DisplayText).Where(Function(t) t.Contains(".")).Select(Function(t) Double.Parse(t, Globalization.CultureInfo.InvariantCulture)).ToList()
+        Assert.True(heights.Count >= 2 AndAlso heights.Last() > heights.First() AndAlso heights.First() >= 75.0, String.Join(" ", heights))
+        Halted()
+
+        ' FLT_OVERCURRENT_M1 (6144 = &H1800) shows E24 and stops the box
+        Box.RaiseFault(VirtualHandset.Faults.FLT_OVERCURRENT_M1)
+        Dim before As Integer = Position()
+        Handset.BeginMove(VirtualHandset.MovingDirection.Upwards)
+        WaitFor(Function() shown.Any(Function(d) d.DisplayText = "E24"))
+        Handset.EndMove()
+        Dim text As String = Nothing
+        Assert.Equal(0, Handset.GetDisplayedError(text))
+        Assert.Equal("E24", text)
+        Dim s As VirtualHandset.ControlUnitSettings = Settings()
+        Assert.Equal(before, s.CurrentPosition(0))
+        Assert.Equal(VirtualHandset.Faults.FLT_OVERCURRENT_M1, s.LastLoggedErrorCode)
+        Box.ClearFault()
+        Assert.Equal(0, Handset.GetDisplayedError(text))
+        Assert.Equal("", text)
+    End Sub
+
+    <Fact>
+    Public Sub StopsOemInformationAndSKeysReachTheBox()
+        Assert.Equal(0, Handset.Connect(Port))
+        Dim stops As New VirtualHandset.ContainerShelfStopSettings With {.ContainerStopPosition = 800, .ContainerStopActive = True, .ShelfStopPosition = 1400, .ShelfStopActive = True}
+        Assert.Equal(0, Handset.WriteContainerAndShelfStopSetting(VirtualHandset.MotorGroup.MotorGroup1, stops))
+        Assert.Equal(stops, Settings().ContainerAndShelfStop(0))
+        Handset.BeginMove(VirtualHandset.MovingDirection.Upwards)
+        WaitFor(Function() Position() = 1400)
+        Handset.BeginMove(VirtualHandset.MovingDirection.Downwards)
+        WaitFor(Function() Position() = 800)
+        Handset.EndMove()
+        ' At 800 (lower half) the stop key switches the container stop
+        Assert.Equal(0, Handset.SetContainerOrShelfStop(VirtualHandset.MotorGroup.MotorGroup1, False))
+        WaitFor(Function() Not Settings().ContainerAndShelfStop(0).ContainerStopActive)
+        Assert.True(Settings().ContainerAndShelfStop(0).ShelfStopActive)
+        Assert.False(Settings().ContainerAndShelfStopFunctionAvailable(1))
+        Assert.Equal(-100, Handset.WriteShelfStopSetting(VirtualHandset.MotorGroup.MotorGroup2, 1000, True))
+
+        Assert.Equal(0, Handset.WriteOEMInformation({1, 2, 3, 4}))
+        Assert.Equal(New Byte() {1, 2, 3, 4}, Settings().OEMInformation)
+        Assert.Equal(-100, Handset.WriteOEMInformation({9, 9}))
+
+        ' S key, then a memo key: the box saves the current position there
+        Thread.Sleep(800)
+        Assert.Equal(0, Handset.SendSKey())
+        Thread.Sleep(300)
+        Handset.BeginMove(VirtualHandset.MemoNumber.Memo5)
+        WaitFor(Function() Settings().MemoryPositions(0)(4) = 800)
+        Handset.EndMove()
+        ' S key held long: reset state until a down move reaches the lower limit
+        Handset.SendSKeyLong()
+        WaitFor(Function() Settings().SystemState = VirtualHandset.SystemState.MSCST_RSTCAL)
+        Assert.Equal("  0", Settings().CurrentHandsetDisplay(0).DisplayText)
+        Handset.BeginMove(VirtualHandset.MovingDirection.Downwards)
+        WaitFor(Function() Settings().SystemState = VirtualHandset.SystemState.MSCST_NORMOP)
+        Handset.EndMove()
+        Assert.Equal(0, Position())
+    End Sub
 End Class
