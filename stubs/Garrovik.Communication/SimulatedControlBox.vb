@@ -108,6 +108,11 @@ Public Class SimulatedControlBox
         End SyncLock
     End Function
 
+    ''' <summary>Sets configuration data as the maker's parameter tool does (Write's rules, no session needed).</summary>
+    Public Function Configure(ByVal Entry As Integer, ByVal Data() As Byte) As Integer
+        Return WriteData(Entry, Data, Data.Length)
+    End Function
+
     ''' <summary>The box detects a fault: it stops, shows it as current error and logs it.</summary>
     Public Sub RaiseFault(ByVal Code As Integer)
         SyncLock Me

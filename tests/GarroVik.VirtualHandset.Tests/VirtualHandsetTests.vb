@@ -129,16 +129,22 @@ Public Class VirtualHandsetTests
     Public Sub DisplaysHeightWhileMovingAndTheFault()
         Dim shown As New ConcurrentQueue(Of VirtualHandset.HandsetDisplay)
         AddHandler Handset.OnUpdateDisplay, Sub(d) shown.Enqueue(d)
+        ' An inch box: 0 to 6000 impulses shown as 25.6 to 49.2 in, with a decimal point
+        Box.Configure(SimulatedControlBox.DISPLAY_UNIT, {1, 1, 0})
+        Box.Configure(SimulatedControlBox.DISPLAY_DATA, {0, 0, &H70, &H17, 0, 1, &HEC, 1})
+        Handset.DisplayDigits = VirtualHandset.HandsetDigits._4Digits
         Assert.Equal(0, Handset.Connect(Port))
-        Assert.Equal("75.0", Settings().CurrentHandsetDisplay(0).DisplayText)
-        Assert.Equal("---", Settings().CurrentHandsetDisplay(1).DisplayText)
+        Dim s As VirtualHandset.ControlUnitSettings = Settings()
+        Assert.Equal(VirtualHandset.DisplayUnit.Inch, s.DisplaySettings.DisplayUnit)
+        Assert.Equal("29.5", s.CurrentHandsetDisplay(0).DisplayText)
+        Assert.Equal("----", s.CurrentHandsetDisplay(1).DisplayText)
 
         Handset.BeginMove(VirtualHandset.MovingDirection.Upwards)
         WaitFor(Function() Position() > 1600)
         Handset.EndMove()
-        ' Heights in cm with one decimal below 100, rising while it moves
+        ' Heights in inch, rising while it moves
         Dim heights = shown.Select(Function(d) d.DisplayText).Where(Function(t) t.Contains(".")).Select(Function(t) Double.Parse(t, Globalization.CultureInfo.InvariantCulture)).ToList()
-        Assert.True(heights.Count >= 2 AndAlso heights.Last() > heights.First() AndAlso heights.First() >= 75.0, String.Join(" ", heights))
+        Assert.True(heights.Count >= 2 AndAlso heights.Last() > heights.First() AndAlso heights.First() >= 29.5, String.Join(" ", heights))
         Halted()
 
         ' FLT_OVERCURRENT_M1 (6144 = &H1800) shows E24 and stops the box
@@ -150,7 +156,7 @@ Public Class VirtualHandsetTests
         Dim text As String = Nothing
         Assert.Equal(0, Handset.GetDisplayedError(text))
         Assert.Equal("E24", text)
-        Dim s As VirtualHandset.ControlUnitSettings = Settings()
+        s = Settings()
         Assert.Equal(before, s.CurrentPosition(0))
         Assert.Equal(VirtualHandset.Faults.FLT_OVERCURRENT_M1, s.LastLoggedErrorCode)
         Box.ClearFault()
