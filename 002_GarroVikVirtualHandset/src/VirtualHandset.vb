@@ -750,7 +750,7 @@ Public Class VirtualHandset
             If PortIsOpen() Then ClosePortImpl()
             Me.ComPort = ComPort
             'Connect
-            If OpenPortImpl() < 0 Then Return -20
+            If OpenPortImpl() < 0 Then ClosePortImpl() : Return -20
             If XcpConnect() < 0 Then
                 ClosePortImpl()
                 Return -30

@@ -58,7 +58,9 @@ Public Class VirtualHandsetTests
     Public Sub FindsConnectsAndDisconnects()
         Assert.Contains(Port, Handset.GetAvailableComPorts())
         Assert.Equal(Port, Handset.GetPortOfFirstFoundControlUnit())
-        Assert.Equal(0, Handset.Connect(Port))
+        ' The unbranded box (255) is refused where only a customer's branding may connect
+        Assert.Equal(-30, Handset.Connect(Port, "a customer's hash", False))
+        Assert.Equal(0, Handset.Connect(Port, "a customer's hash", True))
         Assert.True(Handset.IsConnected())
         Assert.Equal(-10, Handset.Connect(Port))
         Assert.Equal(New Version(2, 1), Settings().FirmwareVersion)
