@@ -19,8 +19,8 @@ namespace Live.Stand.Core
     /// <returns>A new instance that implements the <see cref="IAdapterDevice"/> interface.</returns>
     public static IAdapterDevice CreateAdapterDevice(AdapterDeviceType adapterDeviceType, ILogger logger = null)
     {
-      // The enum holds only these two values, so the null return below is reached only for a value
-      // cast from an integer outside the enum.
+      // Only the two cables are built here, so the null return below is reached for Auto (which the
+      // caller resolves first) and for a value cast from an integer outside the enum.
       switch (adapterDeviceType)
       {
         case AdapterDeviceType.BlackCable:
@@ -70,7 +70,11 @@ namespace Live.Stand.Core
       /// <summary>
       /// The control box type is the blue cable.
       /// </summary>
-      BlueCable
+      BlueCable,
+      /// <summary>
+      /// The cable that is present; the caller resolves it to one of the cables before creating it.
+      /// </summary>
+      Auto
     } // AdapterDeviceType
   } // AdapterDeviceFactory
 } // Live.Stand.Core
