@@ -38,6 +38,22 @@
 //   GetHistoryEvent         number (0 the oldest): as ControlBoxHistoryEvent reads it
 //   GetLastTravelData       -: as StandControlC1LastTravelData reads it
 //   ExecuteJob              job (CBJob): acknowledgement
+//   Reset                   -: acknowledgement, then the box restarts and comes back asleep
+//   SetPwm                  direction (0 up, 1 down), duty (percent, 0 stops; PWMState): ack.
+//   SetSerialNumber         serial[5] (as General.GenerateSerialNumber builds it): ack.
+//   SetCalibration          motor 1, motor 2, voltage (words): ack.
+//   ReadCalibration         -: motor 1, motor 2, voltage (words)
+// Boot loader (the module stops its firmware and answers only these and Reset):
+//   EnterBootLoader         -: ack.
+//   SetLowLevelBootLoader   -: ack, then the module restarts straight into its boot loader
+//   GetBootLoaderInfo       -: as BootLoaderInfo reads it (start address, block size, flash
+//                              size, EEPROM bytes, firmware id, write mode, serial, version)
+//   AllocateFlashMemory     IFirmware.MemoryAllocationBits (flash size 4 bytes, EEPROM bytes 2): ack.
+//   ClearFlashMemory        -: ack once erased (slow)
+//   WriteFlashMemory        address (4 bytes), block (up to 56 bytes): ack; flash must be cleared
+//   MakeFirmwareRunnable    CRC (word, the byte sum of the image): ack, code 2 when it differs
+//   RunFirmware             CRC (word): ack; the module starts the flashed firmware
+//   ReleaseBootLoader       -: ack; the module runs its firmware when it is runnable
 // Commands that change the box need config mode; reading ones need an awake box only.
 using Hid.Net;
 using MvvmHelpers;
@@ -158,8 +174,7 @@ namespace SELDELIA.Hardware.Communication.HID
             _manualSetCancellation?.Cancel();
             _buttonStateSending = 0;
             while (_keepAwakeCount > 0) StopKeepBoxAwake();
-            _configurationModeHandler?.Stop();
-            _configurationModeHandler = null;
+            StopConfigurationModeHandler();
             if (_communicationHandler != null)
             {
                 _communicationHandler.Stop();
@@ -482,9 +497,22 @@ namespace SELDELIA.Hardware.Communication.HID
             return false;
         }
 
-        public Task<bool> ResetControlBox(int timeout = 4000, int delay = 100)
+        /// <summary>
+        /// Restarts the box and waits until it answers the wake report as awake again.
+        /// </summary>
+        public async Task<bool> ResetControlBox(int timeout = 4000, int delay = 100)
         {
-            throw new NotImplementedException();
+            Logger?.ForContext(GetType()).Information("ResetControlBox");
+            var until = DateTime.Now.AddMilliseconds(timeout);
+            if (!await Acknowledged(CBConfigModeCommand.Reset, DefaultModule, new byte[0], 1, timeout)) return false;
+            ControlBoxIsActive = false;
+            while (DateTime.Now < until)
+            {
+                await Task.Delay(delay);
+                var answer = await Request(new byte[] { WakeReport, 1, 2 }, r => r[0] == WakeReport, 1, delay);
+                if (answer != null && answer[2] == 1) return true;
+            }
+            return false;
         }
 
         public async Task<IModuleVersion> GetModuleVersionForHidModule(int trails = 5, int delay = 200)
@@ -524,9 +552,26 @@ namespace SELDELIA.Hardware.Communication.HID
             }
         }
 
-        public Task<bool> SetLowLevelBootLoader(byte moduleId, int timeout = 4000)
+        /// <summary>
+        /// Restarts the module into its boot loader and waits until the boot loader answers.
+        /// </summary>
+        public async Task<bool> SetLowLevelBootLoader(byte moduleId, int timeout = 4000)
         {
-            throw new NotImplementedException();
+            Logger?.ForContext(GetType()).Information("SetLowLevelBootLoader {ModuleId}", moduleId);
+            var until = DateTime.Now.AddMilliseconds(timeout);
+            if (!await Acknowledged(CBConfigModeCommand.SetLowLevelBootLoader, moduleId, new byte[0], 1, timeout)) return false;
+            while (DateTime.Now < until)
+            {
+                await Task.Delay(100);
+                var answer = await BusRequest(CBConfigModeCommand.GetBootLoaderInfo, moduleId, new byte[0], 1, 200);
+                if (IsData(answer))
+                {
+                    ApplyBootLoaderInfo(moduleId, answer);
+                    BootLoaderMode = ADBootloaderMode.LowLevelBootLoader;
+                    return true;
+                }
+            }
+            return false;
         }
 
         /// <summary>
@@ -545,12 +590,8 @@ namespace SELDELIA.Hardware.Communication.HID
         public async Task<bool> SetHidConfiguration(byte configMode, byte expectedResult, int trials = 5, int timeout = 1000, int delay = 25)
         {
             Logger?.ForContext(GetType()).Information("SetHidConfiguration {Mode}", configMode);
-            var handler = _configurationModeHandler;
-            if (handler != null && _configurationMode != configMode)
-            {
-                handler.Stop();
-                handler = _configurationModeHandler = null;
-            }
+            // Normal mode must not be overwritten by a config mode still being resent.
+            if (configMode == 0) StopConfigurationModeHandler();
             for (int trial = 0; trial < trials; trial++)
             {
                 var answer = await Request(new byte[] { ConfigReport, 0x02, configMode, 0x00 }, r => r[0] == ConfigReport, 1, timeout);
@@ -559,12 +600,13 @@ namespace SELDELIA.Hardware.Communication.HID
                     await Task.Delay(delay);
                     continue;
                 }
-                if (configMode != 0 && handler == null)
+                if (configMode != 0 && (_configurationModeHandler == null || _configurationMode != configMode))
                 {
-                    handler = _configurationModeHandler = new ConfigurationModeHandler(_device);
+                    StopConfigurationModeHandler();
+                    _configurationModeHandler = new ConfigurationModeHandler(_device);
                     _configurationMode = configMode;
-                    handler.DeviceNotReachable += OnDeviceNotReachable;
-                    handler.WriteContinuously(configMode, CancellationToken.None);
+                    _configurationModeHandler.DeviceNotReachable += OnDeviceNotReachable;
+                    _configurationModeHandler.WriteContinuously(configMode, CancellationToken.None);
                     OnPropertyChanged(nameof(RunConfigMode));
                 }
                 return true;
@@ -572,34 +614,57 @@ namespace SELDELIA.Hardware.Communication.HID
             return false;
         }
 
-        public Task<bool> AllocateFlashMemory(byte[] memoryDefinition, int trials = 5, int timeout = 4000, int delay = 250)
+        private void StopConfigurationModeHandler()
         {
-            throw new NotImplementedException();
+            if (_configurationModeHandler == null) return;
+            _configurationModeHandler.DeviceNotReachable -= OnDeviceNotReachable;
+            _configurationModeHandler.Stop();
+            _configurationModeHandler.Dispose();
+            _configurationModeHandler = null;
+            OnPropertyChanged(nameof(RunConfigMode));
         }
 
-        public Task<bool> ClearFlashMemory(int timeout, int trials = 2)
+        public async Task<bool> AllocateFlashMemory(byte[] memoryDefinition, int trials = 5, int timeout = 4000, int delay = 250)
         {
-            throw new NotImplementedException();
+            Logger?.ForContext(GetType()).Information("AllocateFlashMemory");
+            FlashMemoryCleared = false;
+            FlashMemoryAllocated = await Acknowledged(CBConfigModeCommand.AllocateFlashMemory, BootLoaderModule, memoryDefinition, trials, timeout, delay);
+            return FlashMemoryAllocated;
+        }
+
+        public async Task<bool> ClearFlashMemory(int timeout, int trials = 2)
+        {
+            Logger?.ForContext(GetType()).Information("ClearFlashMemory");
+            FlashMemoryCleared = await Acknowledged(CBConfigModeCommand.ClearFlashMemory, BootLoaderModule, new byte[0], trials, timeout);
+            return FlashMemoryCleared;
         }
 
         public Task<bool> MakeFirmwareRunnable(int crc, int timeout, int trials = 2)
         {
-            throw new NotImplementedException();
+            return MakeFirmwareRunnable(Crc(crc), timeout, trials);
         }
 
+        /// <summary>
+        /// The module compares the CRC with the byte sum of what it was sent and refuses a difference.
+        /// </summary>
         public Task<bool> MakeFirmwareRunnable(byte[] crc, int timeout, int trials = 2)
         {
-            throw new NotImplementedException();
+            Logger?.ForContext(GetType()).Information("MakeFirmwareRunnable");
+            return Acknowledged(CBConfigModeCommand.MakeFirmwareRunnable, BootLoaderModule, crc, trials, timeout);
         }
 
         public Task<bool> RunFirmware(int crc, int timeout, int trials = 2)
         {
-            throw new NotImplementedException();
+            return RunFirmware(Crc(crc), timeout, trials);
         }
 
-        public Task<bool> RunFirmware(byte[] crc, int timeout, int trials = 2)
+        public async Task<bool> RunFirmware(byte[] crc, int timeout, int trials = 2)
         {
-            throw new NotImplementedException();
+            Logger?.ForContext(GetType()).Information("RunFirmware");
+            if (!await Acknowledged(CBConfigModeCommand.RunFirmware, BootLoaderModule, crc, trials, timeout)) return false;
+            FirmwareRunning = true;
+            BootLoaderIsAlive = false;
+            return true;
         }
 
         /// <summary>
@@ -620,39 +685,78 @@ namespace SELDELIA.Hardware.Communication.HID
             Logger?.ForContext(GetType()).Information("StopKeepBoxAwake");
             if (_keepAwakeCount == 0 || --_keepAwakeCount > 0) return;
             _awakeHandler.DeviceNotReachable -= OnDeviceNotReachable;
-            _awakeHandler.Stop();
+            _awakeHandler.Dispose();
             _awakeCancellation.Cancel();
             _awakeHandler = null;
         }
 
+        /// <summary>
+        /// Forgets what earlier requests left behind: acknowledgement, errors, ADC values, results of
+        /// the service requests and the flash progress.
+        /// </summary>
         public void Clear()
         {
-            throw new NotImplementedException();
+            Logger?.ForContext(GetType()).Information("Clear");
+            Ack = null;
+            AckCommand = null;
+            Errors = new List<IControlBoxError>();
+            AdcValuesRequestDone = false;
+            AdcValuesRaw = null;
+            AdcValues = null;
+            WroteSerialNumberSuccessful = false;
+            ResponseOnLastCalibrationRequest = false;
+            FlashMemoryAllocated = false;
+            FlashMemoryCleared = false;
+            FlashMemoryAddress = 0;
         }
 
+        /// <summary>
+        /// Module 0 is the adapter itself: it drops config mode, so config mode is no longer resent.
+        /// Any other module restarts.
+        /// </summary>
         public void DoReset(int module = 0)
         {
-            throw new NotImplementedException();
+            Logger?.ForContext(GetType()).Information("DoReset {Module}", module);
+            if (module == 0)
+            {
+                StopConfigurationModeHandler();
+                AddRunningTask(Send(new byte[] { ResetReport, 0 }));
+                ConfigMode = 0;
+            }
+            else
+            {
+                AddRunningTask(Send(BusFrame(CBConfigModeCommand.Reset, module)));
+            }
         }
 
         public Task<bool> SetPwm(int module = 1, int direction = 0, PWMState value = PWMState.OFF, int trials = 5, int timeout = 1000)
         {
-            throw new NotImplementedException();
+            return SetPwm(module, direction, (int)value, trials, timeout);
         }
 
+        /// <summary>
+        /// Value is the duty in percent; direction 0 drives up, 1 down.
+        /// </summary>
         public Task<bool> SetPwm(int module = 1, int direction = 0, int value = 0, int trials = 5, int timeout = 1000)
         {
-            throw new NotImplementedException();
+            Logger?.ForContext(GetType()).Information("SetPwm {Direction} {Value}", direction, value);
+            return Acknowledged(CBConfigModeCommand.SetPwm, module, new[] { (byte)direction, (byte)value }, trials, timeout);
         }
 
-        public Task<bool> SetSerialNumber(byte[] serialNumber, int trials = 5, int timeout = 1000)
+        public async Task<bool> SetSerialNumber(byte[] serialNumber, int trials = 5, int timeout = 1000)
         {
-            throw new NotImplementedException();
+            Logger?.ForContext(GetType()).Information("SetSerialNumber");
+            WroteSerialNumberSuccessful = false;
+            WroteSerialNumberSuccessful = await Acknowledged(CBConfigModeCommand.SetSerialNumber, DefaultModule, serialNumber, trials, timeout);
+            return WroteSerialNumberSuccessful;
         }
 
-        public Task<bool> SetCalibration(int motor1, int motor2, int voltage, int module = 1, int trials = 5, int timeout = 1000)
+        public async Task<bool> SetCalibration(int motor1, int motor2, int voltage, int module = 1, int trials = 5, int timeout = 1000)
         {
-            throw new NotImplementedException();
+            Logger?.ForContext(GetType()).Information("SetCalibration");
+            ResponseOnLastCalibrationRequest = false;
+            ResponseOnLastCalibrationRequest = await Acknowledged(CBConfigModeCommand.SetCalibration, module, Words(motor1, motor2, voltage), trials, timeout);
+            return ResponseOnLastCalibrationRequest;
         }
 
         public async Task<bool> GetAdcValues(int module = 1, int trials = 5, int timeout = 1000)
@@ -836,29 +940,81 @@ namespace SELDELIA.Hardware.Communication.HID
             set => SetProperty(ref _pitch, value);
         }
 
-        public Task<bool> EnterBootLoader(byte id, int trails = 3, int timeout = 1500)
+        public async Task<bool> EnterBootLoader(byte id, int trails = 3, int timeout = 1500)
         {
-            throw new NotImplementedException();
+            Logger?.ForContext(GetType()).Information("EnterBootLoader {Id}", id);
+            if (!await Acknowledged(CBConfigModeCommand.EnterBootLoader, id, new byte[0], trails, timeout)) return false;
+            InBootLoaderModuleId = id;
+            BootLoaderIsAlive = true;
+            BootLoaderMode = ADBootloaderMode.BootLoader;
+            FirmwareRunning = false;
+            FlashMemoryAllocated = false;
+            FlashMemoryCleared = false;
+            return true;
         }
 
-        public Task<bool> ReleaseBootLoader(int trails = 2, int timeout = 300)
+        /// <summary>
+        /// Ends the boot loader session; the module runs its firmware again.
+        /// </summary>
+        public async Task<bool> ReleaseBootLoader(int trails = 2, int timeout = 300)
         {
-            throw new NotImplementedException();
+            Logger?.ForContext(GetType()).Information("ReleaseBootLoader");
+            if (!await Acknowledged(CBConfigModeCommand.ReleaseBootLoader, BootLoaderModule, new byte[0], trails, timeout)) return false;
+            BootLoaderIsAlive = false;
+            FirmwareRunning = true;
+            InBootLoaderModuleId = null;
+            InBootLoaderModuleSerialNumber = null;
+            BootLoaderMode = ADBootloaderMode.Undefined;
+            return true;
         }
 
-        public Task<IBootLoaderInfo> GetBootLoaderInfo(int trails = 2, int timeout = 200)
+        public async Task<IBootLoaderInfo> GetBootLoaderInfo(int trails = 2, int timeout = 200)
         {
-            throw new NotImplementedException();
+            Logger?.ForContext(GetType()).Information("GetBootLoaderInfo");
+            int module = BootLoaderModule;
+            var answer = await BusRequest(CBConfigModeCommand.GetBootLoaderInfo, module, new byte[0], trails, timeout);
+            if (!IsData(answer))
+            {
+                BootLoaderIsAlive = false;
+                return null;
+            }
+            ApplyBootLoaderInfo(module, answer);
+            return BootLoaderInfo;
         }
 
-        public Task<bool> WriteFlashMemoryAddress(long flashMemoryAddress, IFirmware firmware, int bytesPerBlock, int timeout = 100, int waitTimeAfterUpload = 1600)
+        /// <summary>
+        /// Sends firmware.Raw from FirstAddress on, MaxBytes bytes, to the flash from
+        /// flashMemoryAddress on; FlashMemoryAddress follows each block. A block up to 56 bytes fits
+        /// in one report.
+        /// </summary>
+        public async Task<bool> WriteFlashMemoryAddress(long flashMemoryAddress, IFirmware firmware, int bytesPerBlock, int timeout = 100, int waitTimeAfterUpload = 1600)
         {
-            throw new NotImplementedException();
+            Logger?.ForContext(GetType()).Information("WriteFlashMemoryAddress {Address:X}", flashMemoryAddress);
+            int module = BootLoaderModule;
+            FlashMemoryAddress = flashMemoryAddress;
+            for (long offset = 0; offset < firmware.MaxBytes; offset += bytesPerBlock)
+            {
+                var block = new byte[(int)Math.Min(bytesPerBlock, firmware.MaxBytes - offset)];
+                Array.Copy(firmware.Raw, firmware.FirstAddress + offset, block, 0, block.Length);
+                var address = flashMemoryAddress + offset;
+                var data = new[] { (byte)address, (byte)(address >> 8), (byte)(address >> 16), (byte)(address >> 24) }.Concat(block).ToArray();
+                if (!await Acknowledged(CBConfigModeCommand.WriteFlashMemory, module, data, 3, timeout)) return false;
+                FlashMemoryAddress = address + block.Length;
+            }
+            await Task.Delay(waitTimeAfterUpload);
+            return true;
         }
 
-        public Task<bool> ReadCalibration(int module = 1, int trials = 5, int timeout = 1000)
+        public async Task<bool> ReadCalibration(int module = 1, int trials = 5, int timeout = 1000)
         {
-            throw new NotImplementedException();
+            Logger?.ForContext(GetType()).Information("ReadCalibration");
+            var answer = await BusRequest(CBConfigModeCommand.ReadCalibration, module, new byte[0], trials, timeout);
+            ResponseOnLastCalibrationRequest = IsData(answer);
+            if (!ResponseOnLastCalibrationRequest) return false;
+            CalibrationValueM1 = answer[4] | (answer[5] << 8);
+            CalibrationValueM2 = answer[6] | (answer[7] << 8);
+            CalibrationValueU = answer[8] | (answer[9] << 8);
+            return true;
         }
 
         private List<Task> _runningTasks = new List<Task>();
@@ -1010,6 +1166,37 @@ namespace SELDELIA.Hardware.Communication.HID
         }
 
         private static bool IsData(byte[] answer) => answer != null && answer[0] == BusReport;
+
+        private static byte[] Crc(int crc) => new[] { (byte)crc, (byte)(crc >> 8) };
+
+        private int BootLoaderModule => InBootLoaderModuleId ?? DefaultModule;
+
+        private void ApplyBootLoaderInfo(int moduleId, byte[] answer)
+        {
+            var info = new BootLoaderInfo(answer);
+            BootLoaderInfo = info;
+            InBootLoaderModuleId = moduleId;
+            InBootLoaderModuleSerialNumber = info.SerialNumber;
+            WriteMode = info.WriteMode;
+            BootLoaderIsAlive = true;
+            FirmwareRunning = false;
+        }
+
+        /// <summary>
+        /// Sends a bus frame that the module acknowledges; true when it acknowledged it as done. A
+        /// trial without answer, or with the module not answering the adapter, is repeated after
+        /// delay milliseconds.
+        /// </summary>
+        private async Task<bool> Acknowledged(CBConfigModeCommand command, int moduleId, byte[] data, int trials, int timeout, int delay = 0)
+        {
+            for (int trial = 0; trial < Math.Max(1, trials); trial++)
+            {
+                var answer = await BusRequest(command, moduleId, data, 1, timeout);
+                if (answer != null && answer[0] == AckReport && answer[4] != 3) return answer[4] == 0;
+                if (delay > 0) await Task.Delay(delay);
+            }
+            return false;
+        }
 
         private static IControlBoxModule CreateModule(int id, ModuleType type)
         {

@@ -219,6 +219,13 @@ namespace StandConnectSimulator
                 return;
             }
 
+            // In its boot loader the box answers only the boot loader's commands and a reset.
+            if (box.InBootLoader && (command < 0x16 || command > 0x1E) && command != 0x11)
+            {
+                Ack(command, moduleId, 1);
+                return;
+            }
+
             switch (command)
             {
                 case 0x01:
@@ -260,6 +267,13 @@ namespace StandConnectSimulator
                 case 0x0F:
                     AnswerBus(command, box.LastTravelPayload());
                     return;
+                case 0x15:
+                    AnswerBus(command, box.CalibrationPayload());
+                    return;
+                case 0x17:
+                    if (!box.InBootLoader) break;
+                    AnswerBus(command, box.BootLoaderInfoPayload());
+                    return;
             }
 
             // What follows changes the box: only in config mode.
@@ -296,6 +310,51 @@ namespace StandConnectSimulator
                         default: Ack(command, moduleId, 2); return;
                     }
                     Ack(command, moduleId, 0);
+                    return;
+                case 0x11:
+                    Ack(command, moduleId, 0);
+                    box.Restart();
+                    return;
+                case 0x12:
+                    box.Pwm(data[0], data[1]);
+                    Ack(command, moduleId, 0);
+                    return;
+                case 0x13:
+                    if (data.Length != 5) break;
+                    box.SerialNumber = data;
+                    Ack(command, moduleId, 0);
+                    return;
+                case 0x14:
+                    for (int i = 0; i < 3; i++) box.Calibration[i] = data[2 * i] | (data[2 * i + 1] << 8);
+                    Ack(command, moduleId, 0);
+                    return;
+                case 0x16:
+                    box.EnterBootLoader();
+                    Ack(command, moduleId, 0);
+                    return;
+                case 0x18:
+                    Ack(command, moduleId, (byte)(box.InBootLoader && box.Allocate(data) ? 0 : 2));
+                    return;
+                case 0x19:
+                    bool cleared = box.InBootLoader && box.ClearFlash();
+                    AnswerLater(box.FlashEraseMs, new byte[] { AckReport, command, 4, moduleId, (byte)(cleared ? 0 : 2) });
+                    return;
+                case 0x1A:
+                    uint address = (uint)(data[0] | (data[1] << 8) | (data[2] << 16) | (data[3] << 24));
+                    Ack(command, moduleId, (byte)(box.InBootLoader && box.WriteFlash(address, data.Skip(4).ToArray()) ? 0 : 2));
+                    return;
+                case 0x1B:
+                    Ack(command, moduleId, (byte)(box.InBootLoader && box.MakeRunnable(data[0] | (data[1] << 8)) ? 0 : 2));
+                    return;
+                case 0x1C:
+                    Ack(command, moduleId, (byte)(box.InBootLoader && box.Run(data[0] | (data[1] << 8)) ? 0 : 2));
+                    return;
+                case 0x1D:
+                    Ack(command, moduleId, (byte)(box.ReleaseBootLoader() ? 0 : 2));
+                    return;
+                case 0x1E:
+                    Ack(command, moduleId, 0);
+                    box.Restart(true);
                     return;
             }
             Ack(command, moduleId, 2);

@@ -168,14 +168,18 @@ namespace StandConnectSimulator
             }
         }
 
-        internal void Restart()
+        /// <summary>
+        /// The box is away for RestartMs; it comes back asleep, or awake in its boot loader.
+        /// </summary>
+        internal void Restart(bool intoBootLoader = false)
         {
             lock (Sync)
             {
                 Stop();
                 _awayUntil = Now + RestartMs;
-                _awakeUntil = 0;
+                _awakeUntil = intoBootLoader ? _awayUntil + AwakeMs : 0;
                 _wakingUntil = -1;
+                if (intoBootLoader) InBootLoader = true;
             }
         }
 
@@ -223,7 +227,7 @@ namespace StandConnectSimulator
 
         private void Drive(int direction, int? target, int duty, bool hold)
         {
-            if (Error1 != 0 || Error2 != 0 || Error3 != 0) direction = 0;
+            if (Error1 != 0 || Error2 != 0 || Error3 != 0 || InBootLoader) direction = 0;
             if (direction == 0)
             {
                 Stop();
@@ -253,7 +257,7 @@ namespace StandConnectSimulator
             {
                 if (_wakingUntil >= 0 && Now >= _wakingUntil) _wakingUntil = -1;
                 if (_direction == 0) return;
-                if (!IsAwake || (_holdRequired && Now > _holdUntil))
+                if (!IsAwake || InBootLoader || (_holdRequired && Now > _holdUntil))
                 {
                     Stop();
                     return;
@@ -395,6 +399,153 @@ namespace StandConnectSimulator
         internal void ReferenceRun()
         {
             lock (Sync) Drive(-1, MinPosition, 100, false);
+        }
+
+        #endregion
+
+        #region Service and boot loader
+
+        /// <summary>Calibration of motor 1, motor 2 and the supply voltage.</summary>
+        public int[] Calibration { get; } = { 1000, 1000, 1000 };
+
+        public bool InBootLoader { get; private set; }
+
+        public bool FirmwareRunnable { get; private set; } = true;
+
+        /// <summary>Where the boot loader maps the first byte of the firmware, and its block size.</summary>
+        public uint FlashStartAddress { get; set; } = 0x1D002800;
+
+        public int BytesPerBlock { get; set; } = 32;
+
+        /// <summary>Bytes of program flash the module has.</summary>
+        public int FlashCapacity { get; set; } = 55234;
+
+        public int FlashEraseMs { get; set; } = 100;
+
+        /// <summary>The program flash as allocated by AllocateFlashMemory; null before.</summary>
+        public byte[] Flash { get; private set; }
+
+        public int EePromBytes { get; private set; }
+
+        private bool _flashCleared;
+
+        internal byte[] CalibrationPayload()
+        {
+            lock (Sync) return Words(Calibration);
+        }
+
+        internal void EnterBootLoader()
+        {
+            lock (Sync)
+            {
+                Stop();
+                InBootLoader = true;
+            }
+        }
+
+        /// <summary>
+        /// Start address (4 bytes), block size, flash size (4 bytes), EEPROM bytes, firmware id,
+        /// write mode (1: bytes), serial number (5), firmware letter and version nibbles.
+        /// </summary>
+        internal byte[] BootLoaderInfoPayload()
+        {
+            lock (Sync)
+            {
+                return Long((int)FlashStartAddress).Concat(Words(BytesPerBlock)).Concat(Long(FlashCapacity))
+                    .Concat(Words(EePromBytes, 0xC1)).Concat(new byte[] { 1 }).Concat(SerialNumber)
+                    .Concat(SoftwareVersion.Take(2)).ToArray();
+            }
+        }
+
+        /// <summary>Flash size (4 bytes) and EEPROM bytes (2), as IFirmware.MemoryAllocationBits.</summary>
+        internal bool Allocate(byte[] definition)
+        {
+            lock (Sync)
+            {
+                int size = definition[0] | (definition[1] << 8) | (definition[2] << 16) | (definition[3] << 24);
+                if (size <= 0 || size > FlashCapacity) return false;
+                Flash = new byte[size];
+                EePromBytes = definition[4] | (definition[5] << 8);
+                _flashCleared = false;
+                FirmwareRunnable = false;
+                return true;
+            }
+        }
+
+        internal bool ClearFlash()
+        {
+            lock (Sync)
+            {
+                if (Flash == null) return false;
+                for (int i = 0; i < Flash.Length; i++) Flash[i] = 0xFF;
+                _flashCleared = true;
+                return true;
+            }
+        }
+
+        /// <summary>Flash can only be written once cleared, within what was allocated.</summary>
+        internal bool WriteFlash(uint address, byte[] block)
+        {
+            lock (Sync)
+            {
+                long offset = (long)address - FlashStartAddress;
+                if (!_flashCleared || offset < 0 || offset + block.Length > Flash.Length) return false;
+                Array.Copy(block, 0, Flash, offset, block.Length);
+                return true;
+            }
+        }
+
+        private bool CrcMatches(int crc) => Flash != null && (Flash.Sum(b => b) & 0xFFFF) == (crc & 0xFFFF);
+
+        internal bool MakeRunnable(int crc)
+        {
+            lock (Sync)
+            {
+                FirmwareRunnable = CrcMatches(crc);
+                return FirmwareRunnable;
+            }
+        }
+
+        internal bool Run(int crc)
+        {
+            lock (Sync)
+            {
+                if (!FirmwareRunnable || !CrcMatches(crc)) return false;
+                return Start();
+            }
+        }
+
+        /// <summary>Leaving the boot loader starts the firmware when it is runnable.</summary>
+        internal bool ReleaseBootLoader()
+        {
+            lock (Sync) return !InBootLoader || (FirmwareRunnable && Start());
+        }
+
+        /// <summary>
+        /// Starts the flashed firmware: its version comes from the image, from the letter, version
+        /// nibbles and build just before the "<<<:" marker and the project up to ":>>>".
+        /// </summary>
+        private bool Start()
+        {
+            if (Flash != null)
+            {
+                int start = IndexOf(Flash, new byte[] { 0x3C, 0x3C, 0x3C, 0x3A });
+                int end = IndexOf(Flash, new byte[] { 0x3A, 0x3E, 0x3E, 0x3E });
+                if (start < 3 || end < start) return false;
+                SoftwareVersion = new[] { Flash[start - 3], Flash[start - 2], Flash[start - 1] }.Concat(SoftwareVersion.Skip(3)).ToArray();
+                Project = Encoding.ASCII.GetString(Flash, start + 4, end - start - 4);
+            }
+            InBootLoader = false;
+            return true;
+        }
+
+        private static int IndexOf(byte[] bytes, byte[] pattern)
+        {
+            for (int i = 0; i + pattern.Length <= bytes.Length; i++)
+            {
+                if (!pattern.Where((b, j) => bytes[i + j] != b).Any()) return i;
+            }
+            return -1;
         }
 
         #endregion

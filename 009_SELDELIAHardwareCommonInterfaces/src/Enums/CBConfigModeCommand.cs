@@ -22,6 +22,20 @@ namespace SELDELIA.Hardware.Enums
         GetHistoryEventCount = 0x0D,
         GetHistoryEvent = 0x0E,
         GetLastTravelData = 0x0F,
-        ExecuteJob = 0x10
+        ExecuteJob = 0x10,
+        Reset = 0x11,
+        SetPwm = 0x12,
+        SetSerialNumber = 0x13,
+        SetCalibration = 0x14,
+        ReadCalibration = 0x15,
+        EnterBootLoader = 0x16,
+        GetBootLoaderInfo = 0x17,
+        AllocateFlashMemory = 0x18,
+        ClearFlashMemory = 0x19,
+        WriteFlashMemory = 0x1A,
+        MakeFirmwareRunnable = 0x1B,
+        RunFirmware = 0x1C,
+        ReleaseBootLoader = 0x1D,
+        SetLowLevelBootLoader = 0x1E
     }
 }
