@@ -59,6 +59,8 @@ namespace Live.Stand.Hardware.Devices.Seldelia {
         private bool isAutomaticMoving;
         private bool keepAwakeIsEnabled;
         private int moveNumber;
+        private bool configModeIsOn;
+        private Task pendingRelease = Task.CompletedTask;
         private string errorCode;
         private bool? isUnitCm;
         private float[] memoryPositionsInInch = new float[0];
@@ -159,6 +161,10 @@ namespace Live.Stand.Hardware.Devices.Seldelia {
         public async Task<bool> Connect(string connectionOption)
         {
             logger?.ForContext(GetType()).Information($"Connect to {connectionOption}");
+            if (device != null) {
+                Disconnect();
+            }
+
             var adapters = await StandConnectHelper.Enumerate();
             var index = Enumerable.Range(0, adapters.Count).FirstOrDefault(i => ConnectionOption(i) == connectionOption);
             if (adapters.Count == 0 || ConnectionOption(index) != connectionOption) {
@@ -199,6 +205,7 @@ namespace Live.Stand.Hardware.Devices.Seldelia {
             }
 
             keepAwakeIsEnabled = false;
+            configModeIsOn = false;
             IsMoving = false;
             IsConnected = false;
         }
@@ -255,7 +262,9 @@ namespace Live.Stand.Hardware.Devices.Seldelia {
             device.ButtonState = 0;
             configModeUseCases.StopMovingTable();
             IsMoving = false;
-            Run(() => device.ReleaseConfigMode(logger), "leave config mode");
+            if (!configModeIsOn) {
+                pendingRelease = ReleaseConfigMode(device);
+            }
         }
 
         /// <summary>
@@ -340,14 +349,18 @@ namespace Live.Stand.Hardware.Devices.Seldelia {
             }
         }
 
-        public Task StartConfigMode()
+        public async Task StartConfigMode()
         {
-            return CheckConnected().EnterConfigMode(logger);
+            var connectedDevice = CheckConnected();
+            await pendingRelease;
+            await connectedDevice.EnterConfigMode(logger);
+            configModeIsOn = true;
         }
 
-        public Task StopConfigMode()
+        public async Task StopConfigMode()
         {
-            return CheckConnected().ReleaseConfigMode(logger);
+            await CheckConnected().ReleaseConfigMode(logger);
+            configModeIsOn = false;
         }
 
         /// <summary>
@@ -476,9 +489,10 @@ namespace Live.Stand.Hardware.Devices.Seldelia {
         private async Task<T> InConfigMode<T>(Func<Task<T>> action)
         {
             var connectedDevice = CheckConnected();
-            var enter = connectedDevice.ConfigMode != 27;
+            await pendingRelease;
+            var enter = !configModeIsOn;
             if (enter) {
-                await connectedDevice.EnterConfigMode(logger);
+                await EnterConfigMode(connectedDevice);
             }
 
             try {
@@ -488,6 +502,35 @@ namespace Live.Stand.Hardware.Devices.Seldelia {
                 if (enter) {
                     await connectedDevice.ReleaseConfigMode(logger);
                 }
+            }
+        }
+
+        /// <summary>
+        /// Enters config mode as StaticUseCases.EnterConfigMode does, but also when the adapter last
+        /// reported config mode: its answers are handed on out of order, so that report can be older
+        /// than the release that followed it.
+        /// </summary>
+        private async Task EnterConfigMode(StandConnectCc connectedDevice)
+        {
+            if (!await connectedDevice.WakeControlBox(5)) {
+                throw new InvalidOperationException("Could not wake up control box.");
+            }
+
+            if (!await connectedDevice.SetHidConfiguration(ADConfigMode.ConfigMode)) {
+                throw new InvalidOperationException("Could not enter config mode.");
+            }
+        }
+
+        /// <summary>
+        /// Leaves config mode after a move; the next entry waits for it.
+        /// </summary>
+        private async Task ReleaseConfigMode(StandConnectCc connectedDevice)
+        {
+            try {
+                await connectedDevice.ReleaseConfigMode(logger);
+            }
+            catch (Exception exception) {
+                logger?.ForContext(GetType()).Error(exception, "Could not leave config mode.");
             }
         }
 
@@ -509,7 +552,8 @@ namespace Live.Stand.Hardware.Devices.Seldelia {
             Follow(number, async () => {
                 // Entering config mode here first lets its failure end the move instead of reaching
                 // the use case's async void method.
-                await connectedDevice.EnterConfigMode(logger);
+                await pendingRelease;
+                await EnterConfigMode(connectedDevice);
                 start();
                 return null;
             });

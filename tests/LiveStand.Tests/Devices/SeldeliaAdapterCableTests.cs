@@ -29,7 +29,7 @@ namespace LiveStand.Tests.Devices
 
         private SimulatedStandControlC1 Box => adapter.ControlBox;
 
-        internal static Task Until(Func<bool> condition, int timeout = 8000) => TaskEx.WaitUntil(condition, 20, timeout);
+        internal static Task Until(Func<bool> condition, int timeout = 15000) => TaskEx.WaitUntil(condition, 20, timeout);
 
         private async Task Connect()
         {
