@@ -4,8 +4,8 @@
 //
 // Adapter reports (byte 0 report id, byte 1 number of data bytes):
 //   0x0A config   -> {0x0A, 0x02, mode, 0x00} (ConfigurationModeHandler; mode 0 normal, 1 config)
-//                 <- {0x0A, 0x01, state}: 0 normal, 27 config mode with the box answering, 25 config
-//                    mode without the box, 0xFF mode refused. Config mode is held while the mode is
+//                 <- {0x0A, 0x02, state, mode}: state 0 normal, 27 config mode with the box answering,
+//                    25 config mode without the box, 0xFF mode refused. Config mode is held while the mode is
 //                    resent (ConfigurationModeHandler repeats it every 1.5 s) and drops 4 s after.
 //   0x0B wake     -> {0x0B, 0x01, 0x02} (AwakeHandler)
 //                 <- {0x0B, 0x02, active, busMode}: active 1 when the box is awake; busMode CBBusMode.
@@ -594,7 +594,7 @@ namespace SELDELIA.Hardware.Communication.HID
             if (configMode == 0) StopConfigurationModeHandler();
             for (int trial = 0; trial < trials; trial++)
             {
-                var answer = await Request(new byte[] { ConfigReport, 0x02, configMode, 0x00 }, r => r[0] == ConfigReport, 1, timeout);
+                var answer = await Request(new byte[] { ConfigReport, 0x02, configMode, 0x00 }, r => r[0] == ConfigReport && r[3] == configMode, 1, timeout);
                 if (answer == null || answer[2] != expectedResult)
                 {
                     await Task.Delay(delay);

@@ -181,12 +181,12 @@ namespace StandConnectSimulator
                     byte mode = report[2];
                     if (mode > 1)
                     {
-                        Answer(ConfigReport, 1, 0xFF);
+                        Answer(ConfigReport, 2, 0xFF, mode);
                         return;
                     }
                     _configHeldUntil = Environment.TickCount + ConfigHoldMs;
                     ConfigState = mode == 0 ? (byte)0 : box.Answers() ? (byte)27 : (byte)25;
-                    Answer(ConfigReport, 1, ConfigState);
+                    Answer(ConfigReport, 2, ConfigState, mode);
                     return;
                 case WakeReport:
                     box.Wake();
