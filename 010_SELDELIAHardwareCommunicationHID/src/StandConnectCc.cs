@@ -5,7 +5,8 @@
 // Adapter reports (byte 0 report id, byte 1 number of data bytes):
 //   0x0A config   -> {0x0A, 0x02, mode, 0x00} (ConfigurationModeHandler; mode 0 normal, 1 config)
 //                 <- {0x0A, 0x02, state, mode}: state 0 normal, 27 config mode with the box answering,
-//                    25 config mode without the box, 0xFF mode refused. Config mode is held while the mode is
+//                    25 config mode without the box, 0xFF mode refused (state bits: 0x01 the adapter is
+//                    bus master, 0x02 the box answered, 0x08 config mode, 0x10 manual set passed on). Config mode is held while the mode is
 //                    resent (ConfigurationModeHandler repeats it every 1.5 s) and drops 4 s after.
 //   0x0B wake     -> {0x0B, 0x01, 0x02} (AwakeHandler)
 //                 <- {0x0B, 0x02, active, busMode}: active 1 when the box is awake; busMode CBBusMode.
@@ -146,6 +147,7 @@ namespace SELDELIA.Hardware.Communication.HID
                 Logger?.ForContext(GetType()).Error(e, "Connect");
                 return;
             }
+            StopCommunication();
             _communicationHandler = new CommunicationHandler(_device) { Delay = _communicationDelay };
             _communicationHandler.StreamReadEvent += OnStreamRead;
             _communicationHandler.DeviceNotReachable += OnDeviceNotReachable;
@@ -175,14 +177,20 @@ namespace SELDELIA.Hardware.Communication.HID
             _buttonStateSending = 0;
             while (_keepAwakeCount > 0) StopKeepBoxAwake();
             StopConfigurationModeHandler();
-            if (_communicationHandler != null)
-            {
-                _communicationHandler.Stop();
-                _communicationHandler.StreamReadEvent -= OnStreamRead;
-                _communicationHandler.DeviceNotReachable -= OnDeviceNotReachable;
-                _communicationHandler = null;
-            }
+            StopCommunication();
             IsConnected = false;
+        }
+
+        /// <summary>
+        /// Ends the reading; a read already waiting on the device still takes the next report.
+        /// </summary>
+        private void StopCommunication()
+        {
+            if (_communicationHandler == null) return;
+            _communicationHandler.Stop();
+            _communicationHandler.StreamReadEvent -= OnStreamRead;
+            _communicationHandler.DeviceNotReachable -= OnDeviceNotReachable;
+            _communicationHandler = null;
         }
 
         /// <summary>
@@ -349,7 +357,9 @@ namespace SELDELIA.Hardware.Communication.HID
             Logger?.ForContext(GetType()).Information("Do {Command} on {ModuleId}", command, moduleId);
             Ack = null;
             AckCommand = null;
-            return await BusRequest(command, moduleId, new byte[0], trials, timeout) != null;
+            var answer = await BusRequest(command, moduleId, new byte[0], trials, timeout);
+            // The adapter's acknowledgement that the module did not answer is no acknowledgement.
+            return answer != null && !(answer[0] == AckReport && answer[4] == 3);
         }
 
         public async Task<bool> GetLastTravelData(int id, int trials = 5, int timeout = 500)
