@@ -28,7 +28,7 @@ namespace Device.Net
 
         public uint? ProductId { get; set; }
 
-        public bool Matches(DeviceType deviceType, uint vendorId, uint productId)
+        internal bool Matches(DeviceType deviceType, uint vendorId, uint productId)
         {
             return (VendorId == null || VendorId == vendorId)
                 && (ProductId == null || ProductId == productId)

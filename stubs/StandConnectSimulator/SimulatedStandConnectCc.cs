@@ -65,9 +65,6 @@ namespace StandConnectSimulator
 
         public bool IsPlugged => _plugged != null;
 
-        /// <summary>Reports the adapter received, for looking at the traffic.</summary>
-        public int ReportsReceived { get; private set; }
-
         #region Plug
 
         public void Plug()
@@ -130,7 +127,6 @@ namespace StandConnectSimulator
         public Task WriteAsync(byte[] data)
         {
             if (!IsInitialized) throw new DeviceException("The STAND.CONNECT CC is not open.");
-            ReportsReceived++;
             lock (ControlBox.Sync)
             {
                 Handle(data);

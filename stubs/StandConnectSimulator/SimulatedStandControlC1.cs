@@ -51,7 +51,6 @@ namespace StandConnectSimulator
         private long _awayUntil;
         private readonly long _poweredSince = Environment.TickCount;
         private long _moveStarted;
-        private int _moveStartPosition;
         private double _maxCurrent;
         private double _currentSum;
         private int _currentSamples;
@@ -104,6 +103,9 @@ namespace StandConnectSimulator
         public byte[] SoftwareVersion { get; set; } = { (byte)'V', 0x14, 7, 17, 5, 23 };
 
         public string Project { get; set; } = "STAND.CONTROL C1";
+
+        /// <summary>Supply voltage at rest, in 10 mV; it drops by 0.5 V while the motors run.</summary>
+        public int SupplyVoltage { get; set; } = 2950;
 
         public int LifeSecondsBefore { get; set; } = 3 * 86400 + 3723;
 
@@ -237,7 +239,6 @@ namespace StandConnectSimulator
             {
                 Stop();
                 _moveStarted = Now;
-                _moveStartPosition = (int)_position;
                 _maxCurrent = 0;
                 _currentSum = 0;
                 _currentSamples = 0;
@@ -337,7 +338,7 @@ namespace StandConnectSimulator
             lock (Sync)
             {
                 int load = _direction == 0 ? 0 : 150;
-                return Words((int)(Current * 100), (int)(Current * 100), 2048 + load, 2048 + load, 2048, _direction == 0 ? 2950 : 2900);
+                return Words((int)(Current * 100), (int)(Current * 100), 2048 + load, 2048 + load, 2048, _direction == 0 ? SupplyVoltage : SupplyVoltage - 50);
             }
         }
 
@@ -377,7 +378,7 @@ namespace StandConnectSimulator
             {
                 var e = _history[number];
                 return new[] { (byte)number }.Concat(Long(e.Timestamp)).Concat(Words(e.Position, e.Seconds))
-                    .Concat(new byte[] { (byte)((_direction == 0 ? 2950 : 2900) / 25), 0, (byte)(e.Current * 10), 0, (byte)(e.Current * 10), (byte)(e.MovesUp ? 0x04 : 0), 0, 0 }).ToArray();
+                    .Concat(new byte[] { (byte)(SupplyVoltage / 25), 0, (byte)(e.Current * 10), 0, (byte)(e.Current * 10), (byte)(e.MovesUp ? 0x04 : 0), 0, 0 }).ToArray();
             }
         }
 
