@@ -65,9 +65,6 @@ namespace StandConnectSimulator
 
         public bool IsPlugged => _plugged != null;
 
-        /// <summary>Reports the adapter received, for looking at the traffic.</summary>
-        public int ReportsReceived { get; private set; }
-
         #region Plug
 
         public void Plug()
@@ -130,7 +127,6 @@ namespace StandConnectSimulator
         public Task WriteAsync(byte[] data)
         {
             if (!IsInitialized) throw new DeviceException("The STAND.CONNECT CC is not open.");
-            ReportsReceived++;
             lock (ControlBox.Sync)
             {
                 Handle(data);
@@ -181,12 +177,12 @@ namespace StandConnectSimulator
                     byte mode = report[2];
                     if (mode > 1)
                     {
-                        Answer(ConfigReport, 1, 0xFF);
+                        Answer(ConfigReport, 2, 0xFF, mode);
                         return;
                     }
                     _configHeldUntil = Environment.TickCount + ConfigHoldMs;
                     ConfigState = mode == 0 ? (byte)0 : box.Answers() ? (byte)27 : (byte)25;
-                    Answer(ConfigReport, 1, ConfigState);
+                    Answer(ConfigReport, 2, ConfigState, mode);
                     return;
                 case WakeReport:
                     box.Wake();
