@@ -114,6 +114,7 @@ namespace SELDELIA.Hardware.Communication.HID
         private int _keepAwakeCount;
         private ConfigurationModeHandler _configurationModeHandler;
         private byte _configurationMode;
+        private byte _requestedConfigMode;
         private CancellationTokenSource _manualSetCancellation;
         private int _buttonStateSending;
 
@@ -602,6 +603,8 @@ namespace SELDELIA.Hardware.Communication.HID
             Logger?.ForContext(GetType()).Information("SetHidConfiguration {Mode}", configMode);
             // Normal mode must not be overwritten by a config mode still being resent.
             if (configMode == 0) StopConfigurationModeHandler();
+            var previousMode = _requestedConfigMode;
+            _requestedConfigMode = configMode;
             for (int trial = 0; trial < trials; trial++)
             {
                 var answer = await Request(new byte[] { ConfigReport, 0x02, configMode, 0x00 }, r => r[0] == ConfigReport && r[3] == configMode, 1, timeout);
@@ -621,6 +624,7 @@ namespace SELDELIA.Hardware.Communication.HID
                 }
                 return true;
             }
+            _requestedConfigMode = configMode == 0 ? (byte)0 : previousMode;
             return false;
         }
 
@@ -730,6 +734,7 @@ namespace SELDELIA.Hardware.Communication.HID
             if (module == 0)
             {
                 StopConfigurationModeHandler();
+                _requestedConfigMode = 0;
                 AddRunningTask(Send(new byte[] { ResetReport, 0 }));
                 ConfigMode = 0;
             }
@@ -1310,7 +1315,9 @@ namespace SELDELIA.Hardware.Communication.HID
             switch (report[0])
             {
                 case ConfigReport:
-                    ConfigMode = report[2] == 0xFF ? ConfigMode : report[2];
+                    // Reports are handled as they come off the thread pool, so a late answer to a
+                    // mode resent before the last change is not taken.
+                    if (report[2] != 0xFF && report[3] == _requestedConfigMode) ConfigMode = report[2];
                     return;
                 case WakeReport:
                     ControlBoxIsActive = report[2] == 1;

@@ -155,7 +155,7 @@ namespace StandConnectSimulator
                 {
                     _wakingUntil = Now + WakeUpMs;
                 }
-                _awakeUntil = Math.Max(_awakeUntil, Now + AwakeMs);
+                _awakeUntil = Now + AwakeMs;
             }
         }
 
