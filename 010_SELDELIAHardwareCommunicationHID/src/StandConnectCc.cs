@@ -924,7 +924,7 @@ namespace SELDELIA.Hardware.Communication.HID
         public async Task<bool> WriteParameter(int module, IControlBoxParameter parameter, int trials = 5, int timeout = 500)
         {
             Logger?.ForContext(GetType()).Information("WriteParameter {Index}", parameter.Index);
-            var answer = await BusRequest(CBConfigModeCommand.WriteParameter, module, Words(parameter.Index, parameter.Value), trials, timeout);
+            var answer = await BusRequest(CBConfigModeCommand.WriteParameter, module, Words(parameter.Index, parameter.Value), trials, timeout, r => new ControlBoxParameter(r).Index == parameter.Index);
             return IsData(answer) && new ControlBoxParameter(answer).Value == parameter.Value;
         }
 
@@ -943,7 +943,7 @@ namespace SELDELIA.Hardware.Communication.HID
         public async Task<IControlBoxParameter> ReadParameter(short index, short moduleId, int timeout = 1000)
         {
             Logger?.ForContext(GetType()).Information("ReadParameter {Index}", index);
-            var answer = await BusRequest(CBConfigModeCommand.ReadParameter, moduleId, Words(index), 1, timeout);
+            var answer = await BusRequest(CBConfigModeCommand.ReadParameter, moduleId, Words(index), 1, timeout, r => new ControlBoxParameter(r).Index == index);
             if (!IsData(answer)) return null;
             return new ControlBoxParameter(answer);
         }
@@ -1056,7 +1056,7 @@ namespace SELDELIA.Hardware.Communication.HID
             var events = new List<ControlBoxHistoryEvent>();
             for (int number = 0; number < count[4]; number++)
             {
-                var answer = await BusRequest(CBConfigModeCommand.GetHistoryEvent, moduleId, new[] { (byte)number }, 5, 500);
+                var answer = await BusRequest(CBConfigModeCommand.GetHistoryEvent, moduleId, new[] { (byte)number }, 5, 500, r => r[4] == number);
                 if (IsData(answer)) events.Add(new ControlBoxHistoryEvent(answer));
             }
             events.Sort();
@@ -1139,7 +1139,7 @@ namespace SELDELIA.Hardware.Communication.HID
         {
             Logger?.ForContext(GetType()).Information("WriteMemoryPosition {Num}", num);
             var data = new[] { (byte)num }.Concat(Words(position)).ToArray();
-            var answer = await BusRequest(CBConfigModeCommand.WriteMemoryPosition, DefaultModule, data, 1, timeout);
+            var answer = await BusRequest(CBConfigModeCommand.WriteMemoryPosition, DefaultModule, data, 1, timeout, r => r[4] == num);
             if (!IsData(answer)) return -1;
             var stored = answer[5] | (answer[6] << 8);
             if (MemoryPositions != null && num < MemoryPositions.Length)
@@ -1271,13 +1271,14 @@ namespace SELDELIA.Hardware.Communication.HID
         }
 
         /// <summary>
-        /// A bus request is answered by a frame with its command or by an acknowledgement; an
-        /// acknowledgement that the module did not answer ends the request at once.
+        /// A bus request is answered by a frame with its command, which payload also accepts when
+        /// given, or by an acknowledgement; an acknowledgement that the module did not answer ends
+        /// the request at once.
         /// </summary>
-        private Task<byte[]> BusRequest(CBConfigModeCommand command, int moduleId, byte[] data, int trials, int timeout)
+        private Task<byte[]> BusRequest(CBConfigModeCommand command, int moduleId, byte[] data, int trials, int timeout, Func<byte[], bool> payload = null)
         {
             return Request(BusFrame(command, moduleId, data),
-                r => (r[0] == BusReport || r[0] == AckReport) && r[1] == (byte)command && r[3] == moduleId,
+                r => (r[0] == AckReport || r[0] == BusReport && (payload == null || payload(r))) && r[1] == (byte)command && r[3] == moduleId,
                 trials, timeout);
         }
 
