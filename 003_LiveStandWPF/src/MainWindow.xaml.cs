@@ -11,6 +11,7 @@ using System.Windows.Controls;
 using System.Windows.Threading;
 using Live.Stand.Core;
 using Live.Stand.Hardware.Devices.GarroVik;
+using Live.Stand.ViewModel.Managers;
 using Live.Stand.ViewModel.Resources;
 using Live.Stand.ViewModel.ViewModels;
 

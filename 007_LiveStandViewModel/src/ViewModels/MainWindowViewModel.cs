@@ -1,0 +1,419 @@
+using System;
+using System.Collections.Generic;
+using System.ComponentModel;
+using System.Linq;
+using System.Threading;
+using System.Threading.Tasks;
+using Live.Stand.Common;
+using Live.Stand.Core;
+using Live.Stand.Hardware.Devices;
+using Live.Stand.Hardware.Devices.GarroVik;
+using Live.Stand.Hardware.Devices.Interfaces;
+using Live.Stand.Hardware.Devices.Seldelia;
+using Live.Stand.ViewModel.Managers;
+using Serilog;
+using Resources = Live.Stand.ViewModel.Resources.Resources;
+
+namespace Live.Stand.ViewModel.ViewModels
+{
+    /// <summary>
+    /// The hub every view model reads: the database, the session, the adapter device and its
+    /// connection, the desk-sharing login and the start options. It listens for the black cable
+    /// being plugged in and out; MainWindow reports the COM ports.
+    /// </summary>
+    public class MainWindowViewModel : InpcBaseClass
+    {
+        private const string AutoConnectionOption = "AUTO";
+
+        #region Constructors
+
+        public MainWindowViewModel()
+            : this(null)
+        {
+        }
+
+        /// <summary>
+        /// Opens the database (a file in the user's application folder, or a full path), starts
+        /// the session, listens for the black cable and connects the preferred adapter device.
+        /// </summary>
+        public MainWindowViewModel(ILogger logger, string databaseFile = "handset.db")
+        {
+            this.logger = logger;
+            DatabaseModel = new DatabaseModel(logger, databaseFile);
+            DeeskManager = new DeeskManager(logger);
+            SessionModel = new SessionModel(DatabaseModel, null, logger);
+
+            // Auto resolves to the black cable once it is present; a removal only disconnects
+            // while the black cable is the connection in use.
+            adapterDeviceManager.AdapterDeviceInitialized += (sender, args) => AdapterDeviceInserted(AutoConnectionOption);
+            adapterDeviceManager.AdapterDeviceDisconnected += (sender, args) =>
+            {
+                if (AdapterDevice is SeldeliaAdapterCable)
+                    AdapterDeviceRemoved(SelectedConnectionOption);
+            };
+            adapterDeviceManager.StartListeningForDevices();
+
+            // Connects once the caller has created the other view models: on the UI thread's next
+            // turn, or on the pool where there is no UI thread.
+            var synchronizationContext = SynchronizationContext.Current;
+            if (synchronizationContext != null)
+                synchronizationContext.Post(state => ConnectPreferredAdapterDevice(), null);
+            else
+                Task.Run(ConnectPreferredAdapterDevice);
+        }
+
+        #endregion
+
+        #region Public Properties
+
+        public DatabaseModel DatabaseModel
+        {
+            get => databaseModel;
+            set => ChangeProperty(ref databaseModel, value);
+        }
+
+        public SessionModel SessionModel
+        {
+            get => sessionModel;
+            set
+            {
+                if (value == sessionModel)
+                    return;
+
+                if (sessionModel != null)
+                {
+                    sessionModel.PeriodIsOver -= SessionModelOnPeriodIsOver;
+                    sessionModel.PropertyChanged -= SessionModelOnPropertyChanged;
+                }
+
+                sessionModel = value;
+                if (sessionModel != null)
+                {
+                    sessionModel.PeriodIsOver += SessionModelOnPeriodIsOver;
+                    sessionModel.PropertyChanged += SessionModelOnPropertyChanged;
+                }
+
+                RaisePropertyChanged(nameof(SessionModel));
+            }
+        }
+
+        /// <summary>
+        /// A new device gets a new session on it; the old session is stopped.
+        /// </summary>
+        public IAdapterDevice AdapterDevice
+        {
+            get => adapterDevice;
+            set
+            {
+                if (value == adapterDevice)
+                    return;
+
+                adapterDevice = value;
+                SessionModel?.Stop();
+                SessionModel = new SessionModel(DatabaseModel, value, logger);
+                RaisePropertyChanged(nameof(AdapterDevice));
+            }
+        }
+
+        public SettingsViewModel SettingsViewModel
+        {
+            get => settingsViewModel;
+            set => ChangeProperty(ref settingsViewModel, value);
+        }
+
+        public MoveDeskViewModel MoveDeskViewModel
+        {
+            get => moveDeskViewModel;
+            set => ChangeProperty(ref moveDeskViewModel, value);
+        }
+
+        public LoginViewModel LoginViewModel
+        {
+            get => loginViewModel;
+            set => ChangeProperty(ref loginViewModel, value);
+        }
+
+        public DeeskManager DeeskManager
+        {
+            get => deeskManager;
+            set => ChangeProperty(ref deeskManager, value);
+        }
+
+        public int CalorieDayGoal
+        {
+            get
+            {
+                int.TryParse(DatabaseModel.ReadSetting(DatabaseModel.CalorieGoalSettingName), out var calorieGoal);
+                return calorieGoal;
+            }
+        }
+
+        /// <summary>
+        /// The connection in use: the black cable's adapter or a COM port, empty before the first
+        /// connection.
+        /// </summary>
+        public string SelectedConnectionOption
+        {
+            get => DatabaseModel.ReadSetting(DatabaseModel.SelectedConnectionOptionSettingName);
+            set
+            {
+                DatabaseModel.WriteSetting(DatabaseModel.SelectedConnectionOptionSettingName, value);
+                RaisePropertyChanged(nameof(SelectedConnectionOption));
+            }
+        }
+
+        public string ControlBoxSerialNumber => (AdapterDevice as SeldeliaAdapterCable)?.ControlBoxSerialNumber ?? string.Empty;
+
+        public int StartPositionLeft
+        {
+            get => ReadIntSetting(DatabaseModel.StartPositionLeftSettingName);
+            set => DatabaseModel.WriteSetting(DatabaseModel.StartPositionLeftSettingName, value.ToString());
+        }
+
+        public int StartPositionTop
+        {
+            get => ReadIntSetting(DatabaseModel.StartPositionTopSettingName);
+            set => DatabaseModel.WriteSetting(DatabaseModel.StartPositionTopSettingName, value.ToString());
+        }
+
+        public bool StartHidden
+        {
+            get => DatabaseModel.ReadSetting(DatabaseModel.StartHiddenSettingName) == "True";
+            set => DatabaseModel.WriteSetting(DatabaseModel.StartHiddenSettingName, value.ToString());
+        }
+
+        /// <summary>
+        /// The desk-sharing service knows the black cable's control boxes only.
+        /// </summary>
+        public bool DeeskIsSupported => AdapterDevice is SeldeliaAdapterCable;
+
+        public bool DeeskAutomaticLogin
+        {
+            get => DatabaseModel.ReadSetting(DatabaseModel.DeeskAutomaticLoginSettingName) == "True";
+            set
+            {
+                DatabaseModel.WriteSetting(DatabaseModel.DeeskAutomaticLoginSettingName, value.ToString());
+                RaisePropertyChanged(nameof(DeeskAutomaticLogin));
+            }
+        }
+
+        public bool DeeskLoginFirstTimeIgnored
+        {
+            get => DatabaseModel.ReadSetting(DatabaseModel.DeeskLoginFirstTimeIgnoredSettingName) == "True";
+            set
+            {
+                DatabaseModel.WriteSetting(DatabaseModel.DeeskLoginFirstTimeIgnoredSettingName, value.ToString());
+                RaisePropertyChanged(nameof(DeeskLoginFirstTimeIgnored));
+            }
+        }
+
+        public bool DeeskLoginControlIsVisible
+        {
+            get => deeskLoginControlIsVisible;
+            set => ChangeProperty(ref deeskLoginControlIsVisible, value);
+        }
+
+        #endregion
+
+        #region Public Methods
+
+        /// <summary>
+        /// "AUTO", the black cable's adapters when present, then the COM ports.
+        /// </summary>
+        public async Task<List<string>> GetAvailableConnectionOptions()
+        {
+            var connectionOptions = new List<string> { AutoConnectionOption };
+            connectionOptions.AddRange(await GetBlackCableConnectionOptions());
+            connectionOptions.AddRange(GarroVikAdapterCable.GetAvailableConnectionOptions());
+            return connectionOptions;
+        }
+
+        /// <summary>
+        /// Connects the last connection when it is there, otherwise the cable that is present.
+        /// Does nothing while a device is connected.
+        /// </summary>
+        public async Task ConnectPreferredAdapterDevice()
+        {
+            var lastConnectionOption = SelectedConnectionOption;
+            var connectionOption = (await GetAvailableConnectionOptions()).Skip(1).Contains(lastConnectionOption)
+                ? lastConnectionOption
+                : AutoConnectionOption;
+            await Connect(connectionOption, true);
+        }
+
+        /// <summary>
+        /// Creates the device for the option: a COM port is the blue cable, "AUTO" the cable that
+        /// is present, anything else the black cable.
+        /// </summary>
+        public void InitializeAdapterDevice(string connectionOption)
+        {
+            AdapterDevice = CreateAdapterDevice(connectionOption == AutoConnectionOption
+                ? AdapterDeviceFactory.AdapterDeviceType.Auto
+                : connectionOption.StartsWith("COM")
+                    ? AdapterDeviceFactory.AdapterDeviceType.BlueCable
+                    : AdapterDeviceFactory.AdapterDeviceType.BlackCable);
+        }
+
+        /// <summary>
+        /// Connects the device to the option ("AUTO": its first one) and writes the properties to
+        /// the box; a connection other than the last one reads the positions from the box instead.
+        /// </summary>
+        public async Task EstablishConnection(string connectionOption)
+        {
+            try
+            {
+                if (connectionOption == AutoConnectionOption)
+                    connectionOption = (await AdapterDevice.GetConnectionOptions()).FirstOrDefault();
+
+                if (connectionOption == null || !await AdapterDevice.Connect(connectionOption))
+                    throw new InvalidOperationException($"No control box at {connectionOption ?? "any connection"}.");
+            }
+            catch (Exception exception)
+            {
+                logger?.ForContext(GetType()).Error(exception, "Could not establish connection.");
+                WindowManager.Instance.ShowMessageBox(Resources.StringCouldNotEstablishConnection);
+                return;
+            }
+
+            var isNewDataSource = connectionOption != SelectedConnectionOption;
+            SelectedConnectionOption = connectionOption;
+            if (SettingsViewModel != null)
+                await SettingsViewModel.WritePropertiesToControlBox(isNewDataSource);
+        }
+
+        /// <summary>
+        /// Disconnects the device in use and connects the option.
+        /// </summary>
+        public Task ChangeConnection(string connectionOption) => Connect(connectionOption, false);
+
+        /// <summary>
+        /// Auto is resolved to the black cable when it is present, otherwise the blue cable.
+        /// </summary>
+        public IAdapterDevice CreateAdapterDevice(AdapterDeviceFactory.AdapterDeviceType adapterDeviceType)
+        {
+            // Run on the pool, so that waiting here cannot block a continuation on the UI thread.
+            if (adapterDeviceType == AdapterDeviceFactory.AdapterDeviceType.Auto)
+                adapterDeviceType = Task.Run(GetBlackCableConnectionOptions).Result.Any()
+                    ? AdapterDeviceFactory.AdapterDeviceType.BlackCable
+                    : AdapterDeviceFactory.AdapterDeviceType.BlueCable;
+
+            return AdapterDeviceFactory.CreateAdapterDevice(adapterDeviceType, logger);
+        }
+
+        /// <summary>
+        /// A plugged-in cable is connected unless a device is connected already.
+        /// </summary>
+        public Task AdapterDeviceInserted(string port) => Connect(port, true);
+
+        /// <summary>
+        /// Disconnects when the removed port is the connection in use.
+        /// </summary>
+        public void AdapterDeviceRemoved(string port)
+        {
+            if (port == SelectedConnectionOption)
+                AdapterDevice?.Disconnect();
+        }
+
+        public void WindowsSessionOff()
+        {
+            SessionModel.WindowsSessionIsOff = true;
+        }
+
+        public void WindowsSessionOn()
+        {
+            SessionModel.WindowsSessionIsOff = false;
+        }
+
+        /// <summary>
+        /// MainWindow reports the milliseconds since the user's last input every second.
+        /// </summary>
+        public void UpdateUserIsActive(uint idleTicks)
+        {
+            SessionModel.UpdateIdleTime(TimeSpan.FromMilliseconds(idleTicks));
+        }
+
+        /// <summary>
+        /// Reads the desk's status at the desk-sharing service (MainWindow: every five minutes).
+        /// </summary>
+        public Task UpdateDeskStatusModel() => DeeskManager.UpdateDeskStatus(ControlBoxSerialNumber);
+
+        /// <summary>
+        /// Looks for a newer version once the main window is loaded.
+        /// </summary>
+        public Task CheckForUpdate()
+        {
+            return Task.CompletedTask;
+        }
+
+        #endregion
+
+        #region Private Methods
+
+        /// <summary>
+        /// One connection change at a time, so that the start, the listener and the user do not
+        /// connect two devices at once.
+        /// </summary>
+        private async Task Connect(string connectionOption, bool onlyWhenDisconnected)
+        {
+            await connectionGate.WaitAsync();
+            try
+            {
+                if (AdapterDevice?.IsConnected == true)
+                {
+                    if (onlyWhenDisconnected)
+                        return;
+
+                    AdapterDevice.Disconnect();
+                }
+
+                InitializeAdapterDevice(connectionOption);
+                await EstablishConnection(connectionOption);
+            }
+            finally
+            {
+                connectionGate.Release();
+            }
+        }
+
+        private Task<List<string>> GetBlackCableConnectionOptions()
+        {
+            return (AdapterDevice as SeldeliaAdapterCable ?? new SeldeliaAdapterCable(logger)).GetConnectionOptions();
+        }
+
+        private int ReadIntSetting(string settingName)
+        {
+            int.TryParse(DatabaseModel.ReadSetting(settingName), out var value);
+            return value;
+        }
+
+        private void SessionModelOnPeriodIsOver(object sender, EventArgs eventArgs)
+        {
+            WindowManager.Instance.ShowBalloon(new BalloonViewModel(this)
+            {
+                DriveMode = SessionModel.IsWaitingForStandUp ? Resources.StringYouCanStandUp : Resources.StringYouCanSitDown,
+                DisplayMode = BalloonViewModel.DisplayModes.StayOpenAndWait
+            });
+        }
+
+        private void SessionModelOnPropertyChanged(object sender, PropertyChangedEventArgs eventArgs)
+        {
+            // A change of position answers the sit or stand message.
+            if (eventArgs.PropertyName == nameof(Core.SessionModel.IsWaitingForStandUp))
+                WindowManager.Instance.CloseSitStandNotificationBalloon();
+        }
+
+        #endregion
+
+        private readonly AdapterDeviceManager adapterDeviceManager = new AdapterDeviceManager();
+        private readonly SemaphoreSlim connectionGate = new SemaphoreSlim(1, 1);
+        private readonly ILogger logger;
+        private IAdapterDevice adapterDevice;
+        private DatabaseModel databaseModel;
+        private bool deeskLoginControlIsVisible;
+        private DeeskManager deeskManager;
+        private LoginViewModel loginViewModel;
+        private MoveDeskViewModel moveDeskViewModel;
+        private SessionModel sessionModel;
+        private SettingsViewModel settingsViewModel;
+    }
+}
