@@ -38,8 +38,8 @@ namespace Live.Stand.Common
         /// <summary>
         /// Notifies subscribers of the property change.
         /// </summary>
-        /// <param name="propertyName">The name of the property.</param>
-        protected virtual void RaisePropertyChanged(string propertyName)
+        /// <param name="propertyName">The name of the property; the calling member's name when omitted.</param>
+        protected virtual void RaisePropertyChanged([CallerMemberName] string propertyName = null)
         {
             // Raising goes through InpcHelper, not this method, so overriding it does not affect
             // the ChangeProperty overloads. The null check skips raising when there are no

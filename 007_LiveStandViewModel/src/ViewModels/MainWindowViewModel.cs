@@ -12,10 +12,11 @@ using Live.Stand.Hardware.Devices.Interfaces;
 using Live.Stand.Hardware.Devices.Seldelia;
 using Live.Stand.ViewModel.Managers;
 using Serilog;
-using Resources = Live.Stand.ViewModel.Resources.Resources;
 
 namespace Live.Stand.ViewModel.ViewModels
 {
+    using Resources = Live.Stand.ViewModel.Resources.Resources;
+
     /// <summary>
     /// The hub every view model reads: the database, the session, the adapter device and its
     /// connection, the desk-sharing login and the start options. It listens for the black cable

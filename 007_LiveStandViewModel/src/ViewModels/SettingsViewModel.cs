@@ -16,10 +16,12 @@ using SelleVex;
 using PCL2PlatformLibrary;
 using Serilog;
 using Math = System.Math;
-using Resources = Live.Stand.ViewModel.Resources.Resources;
 
 namespace Live.Stand.ViewModel.ViewModels
 {
+    // Inside the namespace, so that it is found before the namespace Live.Stand.ViewModel.Resources.
+    using Resources = Live.Stand.ViewModel.Resources.Resources;
+
     public class SettingsViewModel : InpcBaseClass
     {
         private int calorieDayGoal = 80;
