@@ -1,7 +1,9 @@
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
+using System.IO;
 using System.Linq;
+using System.Net;
 using System.Threading;
 using System.Threading.Tasks;
 using Live.Stand.Common;
@@ -11,6 +13,8 @@ using Live.Stand.Hardware.Devices.GarroVik;
 using Live.Stand.Hardware.Devices.Interfaces;
 using Live.Stand.Hardware.Devices.Seldelia;
 using Live.Stand.ViewModel.Managers;
+using Newtonsoft.Json.Linq;
+using PCL2PlatformLibrary;
 using Serilog;
 
 namespace Live.Stand.ViewModel.ViewModels
@@ -22,7 +26,7 @@ namespace Live.Stand.ViewModel.ViewModels
     /// connection, the desk-sharing login and the start options. It listens for the black cable
     /// being plugged in and out; MainWindow reports the COM ports.
     /// </summary>
-    public class MainWindowViewModel : InpcBaseClass
+    public class MainWindowViewModel : InpcBaseClass, IDisposable
     {
         private const string AutoConnectionOption = "AUTO";
 
@@ -34,8 +38,8 @@ namespace Live.Stand.ViewModel.ViewModels
         }
 
         /// <summary>
-        /// Opens the database (a file in the user's application folder, or a full path), starts
-        /// the session, listens for the black cable and connects the preferred adapter device.
+        /// Opens the database (a file in the user's application folder, or a full path) and starts
+        /// the session; then connects the preferred adapter device and listens for the black cable.
         /// </summary>
         public MainWindowViewModel(ILogger logger, string databaseFile = "handset.db")
         {
@@ -52,15 +56,14 @@ namespace Live.Stand.ViewModel.ViewModels
                 if (AdapterDevice is SeldeliaAdapterCable)
                     AdapterDeviceRemoved(SelectedConnectionOption);
             };
-            adapterDeviceManager.StartListeningForDevices();
 
-            // Connects once the caller has created the other view models: on the UI thread's next
+            // Starts once the caller has created the other view models: on the UI thread's next
             // turn, or on the pool where there is no UI thread.
             var synchronizationContext = SynchronizationContext.Current;
             if (synchronizationContext != null)
-                synchronizationContext.Post(state => ConnectPreferredAdapterDevice(), null);
+                synchronizationContext.Post(state => Start(), null);
             else
-                Task.Run(ConnectPreferredAdapterDevice);
+                Task.Run(Start);
         }
 
         #endregion
@@ -339,16 +342,77 @@ namespace Live.Stand.ViewModel.ViewModels
         public Task UpdateDeskStatusModel() => DeeskManager.UpdateDeskStatus(ControlBoxSerialNumber);
 
         /// <summary>
-        /// Looks for a newer version once the main window is loaded.
+        /// Looks for a newer version once the main window is loaded: reads the version list at
+        /// Resources.UpdateURL ([{"Version", "File", "Signature"}], file names beside the list) and
+        /// offers the newest version above the running one; the installer is downloaded with its
+        /// signature, verified, written to the user's application folder and started.
         /// </summary>
-        public Task CheckForUpdate()
+        public async Task CheckForUpdate()
         {
-            return Task.CompletedTask;
+            try
+            {
+                var updateUrl = new Uri(Resources.UpdateURL);
+                JArray versions;
+                using (var client = new WebClient())
+                    versions = JArray.Parse(await client.DownloadStringTaskAsync(updateUrl));
+
+                var newest = versions.OrderByDescending(entry => new Version((string) entry["Version"])).FirstOrDefault();
+                if (newest == null || new Version((string) newest["Version"]) <= WindowManager.Instance.Version)
+                    return;
+
+                if (!WindowManager.Instance.ShowOkCancelMessageBox(Resources.StringUpdateAvailable, Resources.StringDownloadNewVersion))
+                    return;
+
+                var platformUnique = new PlatformFetcher().FetchPlatformUnique;
+                platformUnique.DownloadProgressChanged += (sender, args) =>
+                    logger?.ForContext(GetType()).Debug($"{Resources.StringDownloadingUpdate}: {args.ProgressPercentage} %");
+                var fileUrl = new Uri(updateUrl, (string) newest["File"]);
+                var installer = await platformUnique.GetVerifiedFile(fileUrl.AbsoluteUri,
+                    new Uri(updateUrl, (string) newest["Signature"]).AbsoluteUri, null);
+
+                // An empty result is a failed download or a refused signature.
+                var path = installer.Length == 0 ? null : Path.Combine(platformUnique.UserSpecificAppDir, Path.GetFileName(fileUrl.LocalPath));
+                if (path == null || !platformUnique.WriteFile(path, installer) || !platformUnique.ExecuteFile(path))
+                    WindowManager.Instance.ShowMessageBox(Resources.StringDownloadError);
+            }
+            catch (Exception exception)
+            {
+                logger?.ForContext(GetType()).Error(exception, "Update check failed.");
+            }
+        }
+
+        /// <summary>
+        /// Stops listening for the black cable, the session and the device.
+        /// </summary>
+        public void Dispose()
+        {
+            lock (adapterDeviceManager)
+            {
+                isDisposed = true;
+                adapterDeviceManager.StopListeningForDevices();
+                adapterDeviceManager.Dispose();
+            }
+
+            SessionModel.Stop();
+            AdapterDevice?.Disconnect();
         }
 
         #endregion
 
         #region Private Methods
+
+        /// <summary>
+        /// The preferred device first, so that the listener's first report finds it connected.
+        /// </summary>
+        private async Task Start()
+        {
+            await ConnectPreferredAdapterDevice();
+            lock (adapterDeviceManager)
+            {
+                if (!isDisposed)
+                    adapterDeviceManager.StartListeningForDevices();
+            }
+        }
 
         /// <summary>
         /// One connection change at a time, so that the start, the listener and the user do not
@@ -359,14 +423,10 @@ namespace Live.Stand.ViewModel.ViewModels
             await connectionGate.WaitAsync();
             try
             {
-                if (AdapterDevice?.IsConnected == true)
-                {
-                    if (onlyWhenDisconnected)
-                        return;
+                if (isDisposed || onlyWhenDisconnected && AdapterDevice?.IsConnected == true)
+                    return;
 
-                    AdapterDevice.Disconnect();
-                }
-
+                AdapterDevice?.Disconnect();
                 InitializeAdapterDevice(connectionOption);
                 await EstablishConnection(connectionOption);
             }
@@ -416,5 +476,6 @@ namespace Live.Stand.ViewModel.ViewModels
         private MoveDeskViewModel moveDeskViewModel;
         private SessionModel sessionModel;
         private SettingsViewModel settingsViewModel;
+        private bool isDisposed;
     }
 }
