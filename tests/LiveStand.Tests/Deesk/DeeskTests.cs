@@ -137,6 +137,22 @@ namespace LiveStand.Tests.Deesk
             });
         }
 
+        [Fact]
+        public async Task WithTheServiceOutOfReach_LoginSaysAnErrorOccurred()
+        {
+            await WithServer(async server =>
+            {
+                server.Dispose();
+                using (var program = await TheProgram.Start())
+                {
+                    await LogIn(program.Main);
+                    Assert.True(program.Windows.Has("Message " + Resources.ErrorAnErrorOccured));
+                    Assert.False(program.Settings.DeeskUserLoggedIn);
+                    Assert.Equal(DeskStatus.offline, program.Main.DeeskManager.DeskStatus);
+                }
+            });
+        }
+
         /// <summary>
         /// RelayAsyncCommand reports back on the caller's synchronization context, as the WPF
         /// dispatcher's.
