@@ -337,9 +337,14 @@ namespace Live.Stand.ViewModel.ViewModels
         }
 
         /// <summary>
-        /// Reads the desk's status at the desk-sharing service (MainWindow: every five minutes).
+        /// Reads the desk's status at the desk-sharing service (MainWindow: every five minutes): the
+        /// custom desk when one is set, as LoginViewModel checks it in, otherwise the control box's.
         /// </summary>
-        public Task UpdateDeskStatusModel() => DeeskManager.UpdateDeskStatus(ControlBoxSerialNumber);
+        public Task UpdateDeskStatusModel()
+        {
+            var customDeskSerialNumber = DatabaseModel.ReadSetting(DatabaseModel.DeeskCustomDeskSerialNumberSettingName);
+            return DeeskManager.UpdateDeskStatus(string.IsNullOrEmpty(customDeskSerialNumber) ? ControlBoxSerialNumber : customDeskSerialNumber);
+        }
 
         /// <summary>
         /// Looks for a newer version once the main window is loaded: reads the version list at
