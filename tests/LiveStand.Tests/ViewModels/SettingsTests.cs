@@ -105,6 +105,7 @@ namespace LiveStand.Tests.ViewModels
             finally
             {
                 adapter.Unplug();
+                File.Delete(databaseFile);
             }
         }
     }

@@ -84,6 +84,8 @@ namespace LiveStand.Tests.ViewModels
     {
         public const string ComPort = "COM7";
 
+        private bool ownsDatabaseFile;
+
         public RecordingWindowManager Windows { get; } = new RecordingWindowManager();
 
         public string DatabaseFile { get; private set; }
@@ -115,7 +117,7 @@ namespace LiveStand.Tests.ViewModels
         public static async Task<TheProgram> Start(string databaseFile = null, bool waitForConnection = true, bool withComPort = true)
         {
             Environment.SetEnvironmentVariable("GARROVIK_SIMULATED_PORT", withComPort ? ComPort : null);
-            var program = new TheProgram { DatabaseFile = databaseFile ?? Path.Combine(Path.GetTempPath(), $"livestand-vm-{Guid.NewGuid():N}.db") };
+            var program = new TheProgram { DatabaseFile = databaseFile ?? Path.Combine(Path.GetTempPath(), $"livestand-vm-{Guid.NewGuid():N}.db"), ownsDatabaseFile = databaseFile == null };
             WindowManager.Instance = program.Windows;
             var uiThread = new NextTurn();
             var previous = SynchronizationContext.Current;
@@ -148,6 +150,8 @@ namespace LiveStand.Tests.ViewModels
         public void Dispose()
         {
             Main.Dispose();
+            if (ownsDatabaseFile)
+                File.Delete(DatabaseFile);
         }
 
         /// <summary>
