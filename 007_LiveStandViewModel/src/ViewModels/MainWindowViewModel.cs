@@ -102,7 +102,8 @@ namespace Live.Stand.ViewModel.ViewModels
         }
 
         /// <summary>
-        /// A new device gets a new session on it; the old session is stopped.
+        /// A new device gets a new session on it, paused like the old one while Windows is locked;
+        /// the old session is stopped.
         /// </summary>
         public IAdapterDevice AdapterDevice
         {
@@ -113,8 +114,9 @@ namespace Live.Stand.ViewModel.ViewModels
                     return;
 
                 adapterDevice = value;
+                var windowsSessionIsOff = SessionModel?.WindowsSessionIsOff == true;
                 SessionModel?.Stop();
-                SessionModel = new SessionModel(DatabaseModel, value, logger);
+                SessionModel = new SessionModel(DatabaseModel, value, logger) { WindowsSessionIsOff = windowsSessionIsOff };
                 RaisePropertyChanged(nameof(AdapterDevice));
             }
         }
