@@ -114,6 +114,7 @@ namespace SELDELIA.Hardware.Communication.HID
         private int _keepAwakeCount;
         private ConfigurationModeHandler _configurationModeHandler;
         private byte _configurationMode;
+        private byte _requestedConfigMode;
         private CancellationTokenSource _manualSetCancellation;
         private int _buttonStateSending;
 
@@ -602,6 +603,8 @@ namespace SELDELIA.Hardware.Communication.HID
             Logger?.ForContext(GetType()).Information("SetHidConfiguration {Mode}", configMode);
             // Normal mode must not be overwritten by a config mode still being resent.
             if (configMode == 0) StopConfigurationModeHandler();
+            var previousMode = _requestedConfigMode;
+            _requestedConfigMode = configMode;
             for (int trial = 0; trial < trials; trial++)
             {
                 var answer = await Request(new byte[] { ConfigReport, 0x02, configMode, 0x00 }, r => r[0] == ConfigReport && r[3] == configMode, 1, timeout);
@@ -621,6 +624,7 @@ namespace SELDELIA.Hardware.Communication.HID
                 }
                 return true;
             }
+            _requestedConfigMode = configMode == 0 ? (byte)0 : previousMode;
             return false;
         }
 
@@ -730,6 +734,7 @@ namespace SELDELIA.Hardware.Communication.HID
             if (module == 0)
             {
                 StopConfigurationModeHandler();
+                _requestedConfigMode = 0;
                 AddRunningTask(Send(new byte[] { ResetReport, 0 }));
                 ConfigMode = 0;
             }
@@ -919,7 +924,7 @@ namespace SELDELIA.Hardware.Communication.HID
         public async Task<bool> WriteParameter(int module, IControlBoxParameter parameter, int trials = 5, int timeout = 500)
         {
             Logger?.ForContext(GetType()).Information("WriteParameter {Index}", parameter.Index);
-            var answer = await BusRequest(CBConfigModeCommand.WriteParameter, module, Words(parameter.Index, parameter.Value), trials, timeout);
+            var answer = await BusRequest(CBConfigModeCommand.WriteParameter, module, Words(parameter.Index, parameter.Value), trials, timeout, r => new ControlBoxParameter(r).Index == parameter.Index);
             return IsData(answer) && new ControlBoxParameter(answer).Value == parameter.Value;
         }
 
@@ -938,7 +943,7 @@ namespace SELDELIA.Hardware.Communication.HID
         public async Task<IControlBoxParameter> ReadParameter(short index, short moduleId, int timeout = 1000)
         {
             Logger?.ForContext(GetType()).Information("ReadParameter {Index}", index);
-            var answer = await BusRequest(CBConfigModeCommand.ReadParameter, moduleId, Words(index), 1, timeout);
+            var answer = await BusRequest(CBConfigModeCommand.ReadParameter, moduleId, Words(index), 1, timeout, r => new ControlBoxParameter(r).Index == index);
             if (!IsData(answer)) return null;
             return new ControlBoxParameter(answer);
         }
@@ -1051,7 +1056,7 @@ namespace SELDELIA.Hardware.Communication.HID
             var events = new List<ControlBoxHistoryEvent>();
             for (int number = 0; number < count[4]; number++)
             {
-                var answer = await BusRequest(CBConfigModeCommand.GetHistoryEvent, moduleId, new[] { (byte)number }, 5, 500);
+                var answer = await BusRequest(CBConfigModeCommand.GetHistoryEvent, moduleId, new[] { (byte)number }, 5, 500, r => r[4] == number);
                 if (IsData(answer)) events.Add(new ControlBoxHistoryEvent(answer));
             }
             events.Sort();
@@ -1134,7 +1139,7 @@ namespace SELDELIA.Hardware.Communication.HID
         {
             Logger?.ForContext(GetType()).Information("WriteMemoryPosition {Num}", num);
             var data = new[] { (byte)num }.Concat(Words(position)).ToArray();
-            var answer = await BusRequest(CBConfigModeCommand.WriteMemoryPosition, DefaultModule, data, 1, timeout);
+            var answer = await BusRequest(CBConfigModeCommand.WriteMemoryPosition, DefaultModule, data, 1, timeout, r => r[4] == num);
             if (!IsData(answer)) return -1;
             var stored = answer[5] | (answer[6] << 8);
             if (MemoryPositions != null && num < MemoryPositions.Length)
@@ -1266,13 +1271,14 @@ namespace SELDELIA.Hardware.Communication.HID
         }
 
         /// <summary>
-        /// A bus request is answered by a frame with its command or by an acknowledgement; an
-        /// acknowledgement that the module did not answer ends the request at once.
+        /// A bus request is answered by a frame with its command, which payload also accepts when
+        /// given, or by an acknowledgement; an acknowledgement that the module did not answer ends
+        /// the request at once.
         /// </summary>
-        private Task<byte[]> BusRequest(CBConfigModeCommand command, int moduleId, byte[] data, int trials, int timeout)
+        private Task<byte[]> BusRequest(CBConfigModeCommand command, int moduleId, byte[] data, int trials, int timeout, Func<byte[], bool> payload = null)
         {
             return Request(BusFrame(command, moduleId, data),
-                r => (r[0] == BusReport || r[0] == AckReport) && r[1] == (byte)command && r[3] == moduleId,
+                r => (r[0] == AckReport || r[0] == BusReport && (payload == null || payload(r))) && r[1] == (byte)command && r[3] == moduleId,
                 trials, timeout);
         }
 
@@ -1310,7 +1316,9 @@ namespace SELDELIA.Hardware.Communication.HID
             switch (report[0])
             {
                 case ConfigReport:
-                    ConfigMode = report[2] == 0xFF ? ConfigMode : report[2];
+                    // Reports are handled as they come off the thread pool, so a late answer to a
+                    // mode resent before the last change is not taken.
+                    if (report[2] != 0xFF && report[3] == _requestedConfigMode) ConfigMode = report[2];
                     return;
                 case WakeReport:
                     ControlBoxIsActive = report[2] == 1;
