@@ -56,6 +56,7 @@ namespace Live.Stand.Hardware.Devices.Seldelia {
         private int minHeight;
         private bool isConnected;
         private bool isMoving;
+        private float heightInInch;
         private bool isAutomaticMoving;
         private bool keepAwakeIsEnabled;
         private int moveNumber;
@@ -88,6 +89,11 @@ namespace Live.Stand.Hardware.Devices.Seldelia {
         public bool IsAutomaticMoving {
             get => isAutomaticMoving;
             set => ChangeProperty(ref isAutomaticMoving, value);
+        }
+
+        public float HeightInInch {
+            get => heightInInch;
+            private set => ChangeProperty(ref heightInInch, value);
         }
 
         public string ErrorCode {
@@ -183,6 +189,7 @@ namespace Live.Stand.Hardware.Devices.Seldelia {
                 var lowestPosition = await device.ReadParameter(MinHeightParameter);
                 minHeight = lowestPosition?.Value ?? throw new InvalidOperationException("The control box did not give its lowest position.");
                 await RequestDisplayParameter();
+                await ReadStandardData(device);
                 IsConnected = device.IsConnected;
                 await ReadMemoryPositionsInInch();
             }
@@ -542,6 +549,8 @@ namespace Live.Stand.Hardware.Devices.Seldelia {
             if (!await connectedDevice.Do(CBConfigModeCommand.GetStandardData) || connectedDevice.Ack != null) {
                 throw new InvalidOperationException("The control box did not give its standard data.");
             }
+
+            HeightInInch = ToInch(connectedDevice.Position);
         }
 
         private void StartManualMove(Action start)
