@@ -55,14 +55,14 @@ namespace Live.Stand.WPF
             WindowManager.Instance = new WindowManagerWpf();
 
             // The main view model connects the preferred desk once this method has returned, so the
-            // other view models exist by then.
+            // other view models exist by then. Settings, MoveDesk and Login register themselves
+            // with it.
             var mainWindowViewModel = new MainWindowViewModel(logger);
             WindowManagerWpf.MainWindowViewModel = mainWindowViewModel;
             WindowManagerWpf.SettingsViewModel = new SettingsViewModel(mainWindowViewModel, logger);
             WindowManagerWpf.MoveDeskViewModel = new MoveDeskViewModel(mainWindowViewModel, logger);
             WindowManagerWpf.StatsViewModel = new StatsViewModel(mainWindowViewModel);
             WindowManagerWpf.LoginViewModel = new LoginViewModel(mainWindowViewModel, logger);
-            mainWindowViewModel.LoginViewModel = WindowManagerWpf.LoginViewModel;
             WindowManagerWpf.AgreementViewModel = new AgreementViewModel();
             WindowManagerWpf.TrayIconViewModel = new TrayIconViewModel(mainWindowViewModel, logger);
 
