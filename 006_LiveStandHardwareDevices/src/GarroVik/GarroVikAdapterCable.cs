@@ -41,6 +41,7 @@ namespace Live.Stand.Hardware.Devices.GarroVik {
         private bool boxUnitIsCm = true;
         private bool isConnected;
         private bool isMoving;
+        private float heightInInch;
         private bool isAutomaticMoving;
         private bool automaticMoveIsRunning;
         private int moveNumber;
@@ -71,6 +72,11 @@ namespace Live.Stand.Hardware.Devices.GarroVik {
         public bool IsAutomaticMoving {
             get => isAutomaticMoving;
             set => ChangeProperty(ref isAutomaticMoving, value);
+        }
+
+        public float HeightInInch {
+            get => heightInInch;
+            private set => ChangeProperty(ref heightInInch, value);
         }
 
         public string ErrorCode {
@@ -137,6 +143,7 @@ namespace Live.Stand.Hardware.Devices.GarroVik {
                 boxUnitIsCm = settings.DisplaySettings.DisplayUnit == Handset.DisplayUnit.CM;
                 ErrorCode = string.IsNullOrEmpty(settings.CurrentDisplayedError) ? null : settings.CurrentDisplayedError;
                 SetUnitIsCm(boxUnitIsCm);
+                HeightInInch = ToInch(settings.CurrentPosition[0]);
                 IsConnected = true;
                 MemoryPositionsInInch = settings.MemoryPositions[0].Select(ToInch).ToArray();
             }
@@ -306,6 +313,10 @@ namespace Live.Stand.Hardware.Devices.GarroVik {
             var settings = new Handset.ControlUnitSettings();
             var result = await Task.Run(() => handset.GetAllSettings(ref settings));
             Check(result, "read the control box settings");
+            if (IsConnected) {
+                HeightInInch = ToInch(settings.CurrentPosition[0]);
+            }
+
             return settings;
         }
 

@@ -36,6 +36,12 @@ namespace Live.Stand.Hardware.Devices.Interfaces {
         bool IsMoving { get; }
 
         /// <summary>
+        /// The desk's height in inch as last read from the box (when connecting and while the desk
+        /// moves); the session tells sitting from standing by it.
+        /// </summary>
+        float HeightInInch { get; }
+
+        /// <summary>
         /// When true, a move to a memory position runs to its end by itself; otherwise it runs
         /// until EndMove.
         /// </summary>
