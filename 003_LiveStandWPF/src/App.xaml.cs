@@ -18,6 +18,7 @@ namespace Live.Stand.WPF
     /// </summary>
     public partial class App
     {
+        private MainWindowViewModel mainWindowViewModel;
         private TaskbarIcon trayIcon;
 
         /// <summary>
@@ -57,7 +58,7 @@ namespace Live.Stand.WPF
             // The main view model connects the preferred desk once this method has returned, so the
             // other view models exist by then. Settings, MoveDesk and Login register themselves
             // with it.
-            var mainWindowViewModel = new MainWindowViewModel(logger);
+            mainWindowViewModel = new MainWindowViewModel(logger);
             WindowManagerWpf.MainWindowViewModel = mainWindowViewModel;
             WindowManagerWpf.SettingsViewModel = new SettingsViewModel(mainWindowViewModel, logger);
             WindowManagerWpf.MoveDeskViewModel = new MoveDeskViewModel(mainWindowViewModel, logger);
@@ -91,8 +92,10 @@ namespace Live.Stand.WPF
 
         protected override void OnExit(ExitEventArgs e)
         {
-            // Removes the icon from the tray at once rather than when the mouse next passes it.
+            // Removes the icon from the tray at once rather than when the mouse next passes it, and
+            // lets go of the desk.
             trayIcon?.Dispose();
+            mainWindowViewModel?.Dispose();
             base.OnExit(e);
         }
     }
