@@ -102,7 +102,8 @@ namespace Live.Stand.ViewModel.ViewModels
         }
 
         /// <summary>
-        /// A new device gets a new session on it; the old session is stopped.
+        /// A new device gets a new session on it, paused like the old one while Windows is locked;
+        /// the old session is stopped.
         /// </summary>
         public IAdapterDevice AdapterDevice
         {
@@ -113,8 +114,9 @@ namespace Live.Stand.ViewModel.ViewModels
                     return;
 
                 adapterDevice = value;
+                var windowsSessionIsOff = SessionModel?.WindowsSessionIsOff == true;
                 SessionModel?.Stop();
-                SessionModel = new SessionModel(DatabaseModel, value, logger);
+                SessionModel = new SessionModel(DatabaseModel, value, logger) { WindowsSessionIsOff = windowsSessionIsOff };
                 RaisePropertyChanged(nameof(AdapterDevice));
             }
         }
@@ -337,9 +339,14 @@ namespace Live.Stand.ViewModel.ViewModels
         }
 
         /// <summary>
-        /// Reads the desk's status at the desk-sharing service (MainWindow: every five minutes).
+        /// Reads the desk's status at the desk-sharing service (MainWindow: every five minutes): the
+        /// custom desk when one is set, as LoginViewModel checks it in, otherwise the control box's.
         /// </summary>
-        public Task UpdateDeskStatusModel() => DeeskManager.UpdateDeskStatus(ControlBoxSerialNumber);
+        public Task UpdateDeskStatusModel()
+        {
+            var customDeskSerialNumber = DatabaseModel.ReadSetting(DatabaseModel.DeeskCustomDeskSerialNumberSettingName);
+            return DeeskManager.UpdateDeskStatus(string.IsNullOrEmpty(customDeskSerialNumber) ? ControlBoxSerialNumber : customDeskSerialNumber);
+        }
 
         /// <summary>
         /// Looks for a newer version once the main window is loaded: reads the version list at
