@@ -15,7 +15,7 @@ namespace Live.Stand.Hardware.Devices.GarroVik {
     /// the box's display unit). The VirtualHandset cannot write the box's display unit, so
     /// SetUnitIsCm switches the unit the program shows, starting from the box's own unit.
     /// </summary>
-    public class GarroVikAdapterCable : InpcBaseClass, IAdapterDevice {
+    public class GarroVikAdapterCable : AdapterCable, IAdapterDevice {
         #region Fields
         /// <summary>
         /// Time between two position reads while an automatic move runs, in milliseconds.
@@ -39,14 +39,8 @@ namespace Live.Stand.Hardware.Devices.GarroVik {
         private readonly ILogger logger;
         private Handset.DisplayData displayData;
         private bool boxUnitIsCm = true;
-        private bool isConnected;
-        private bool isMoving;
-        private float heightInInch;
-        private bool isAutomaticMoving;
         private bool automaticMoveIsRunning;
         private int moveNumber;
-        private string errorCode;
-        private bool? isUnitCm;
         private float[] memoryPositionsInInch = new float[Handset.MAX_MEMO_POSITIONS];
         #endregion
 
@@ -59,43 +53,6 @@ namespace Live.Stand.Hardware.Devices.GarroVik {
         #endregion
 
         #region Public Properties
-        public bool IsConnected {
-            get => isConnected;
-            private set => ChangeProperty(ref isConnected, value);
-        }
-
-        public bool IsMoving {
-            get => isMoving;
-            private set => ChangeProperty(ref isMoving, value);
-        }
-
-        public bool IsAutomaticMoving {
-            get => isAutomaticMoving;
-            set => ChangeProperty(ref isAutomaticMoving, value);
-        }
-
-        public float HeightInInch {
-            get => heightInInch;
-            private set => ChangeProperty(ref heightInInch, value);
-        }
-
-        public string ErrorCode {
-            get => errorCode;
-            private set => ChangeProperty(ref errorCode, value);
-        }
-
-        public bool? IsUnitCm {
-            get => isUnitCm;
-            set {
-                if (value.HasValue) {
-                    SetUnitIsCm(value.Value);
-                }
-                else {
-                    ChangeProperty(ref isUnitCm, null);
-                }
-            }
-        }
-
         public bool ControlBoxKeepAwakeIsEnabled {
             get => handset.KeepControlBoxAwake;
             set => ChangeProperty(handset.KeepControlBoxAwake, v => handset.KeepControlBoxAwake = v, value);
@@ -258,14 +215,9 @@ namespace Live.Stand.Hardware.Devices.GarroVik {
             return MemoryPositionsInInch;
         }
 
-        public void SetUnitIsCm(bool isUnitCm)
+        public override void SetUnitIsCm(bool isUnitCm)
         {
             ChangeProperty(ref this.isUnitCm, isUnitCm, null, nameof(IsUnitCm));
-        }
-
-        public float ToUnit(float inch)
-        {
-            return IsUnitCm == false ? inch : inch * 2.54f;
         }
 
         public int ConvertToMotorPosition(float inch)
@@ -275,11 +227,6 @@ namespace Live.Stand.Hardware.Devices.GarroVik {
             return (int) Math.Round(displayData.ImpulsesForLowerDisplay + (value - displayData.LowerDisplayValue) *
                 (displayData.ImpulsesForUpperDisplay - displayData.ImpulsesForLowerDisplay) /
                 (displayData.UpperDisplayValue - displayData.LowerDisplayValue));
-        }
-
-        public float ConvertToCentimeter(float height)
-        {
-            return IsUnitCm == false ? height * 2.54f : height;
         }
         #endregion
 

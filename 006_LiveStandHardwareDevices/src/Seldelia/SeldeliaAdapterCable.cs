@@ -28,7 +28,7 @@ namespace Live.Stand.Hardware.Devices.Seldelia {
     /// - the connection options are "STAND.CONNECT CC" for the first adapter found, then
     ///   "STAND.CONNECT CC 2" and so on.
     /// </summary>
-    public class SeldeliaAdapterCable : InpcBaseClass, IAdapterDevice {
+    public class SeldeliaAdapterCable : AdapterCable, IAdapterDevice {
         #region Fields
         public const string ConnectionOptionName = "STAND.CONNECT CC";
 
@@ -54,16 +54,10 @@ namespace Live.Stand.Hardware.Devices.Seldelia {
         private int offset;
         private int pitch;
         private int minHeight;
-        private bool isConnected;
-        private bool isMoving;
-        private float heightInInch;
-        private bool isAutomaticMoving;
         private bool keepAwakeIsEnabled;
         private int moveNumber;
         private bool configModeIsOn;
         private Task pendingRelease = Task.CompletedTask;
-        private string errorCode;
-        private bool? isUnitCm;
         private float[] memoryPositionsInInch = new float[0];
         private string controlBoxSerialNumber;
         #endregion
@@ -76,43 +70,6 @@ namespace Live.Stand.Hardware.Devices.Seldelia {
         #endregion
 
         #region Public Properties
-        public bool IsConnected {
-            get => isConnected;
-            private set => ChangeProperty(ref isConnected, value);
-        }
-
-        public bool IsMoving {
-            get => isMoving;
-            private set => ChangeProperty(ref isMoving, value);
-        }
-
-        public bool IsAutomaticMoving {
-            get => isAutomaticMoving;
-            set => ChangeProperty(ref isAutomaticMoving, value);
-        }
-
-        public float HeightInInch {
-            get => heightInInch;
-            private set => ChangeProperty(ref heightInInch, value);
-        }
-
-        public string ErrorCode {
-            get => errorCode;
-            private set => ChangeProperty(ref errorCode, value);
-        }
-
-        public bool? IsUnitCm {
-            get => isUnitCm;
-            set {
-                if (value.HasValue) {
-                    SetUnitIsCm(value.Value);
-                }
-                else {
-                    ChangeProperty(ref isUnitCm, null);
-                }
-            }
-        }
-
         /// <summary>
         /// While enabled, the adapter keeps the box awake (StandConnectCc.StartKeepBoxAwake).
         /// </summary>
@@ -321,7 +278,7 @@ namespace Live.Stand.Hardware.Devices.Seldelia {
         /// <summary>
         /// Writes the display unit into the box in config mode; IsUnitCm follows the box's answer.
         /// </summary>
-        public void SetUnitIsCm(bool isUnitCm)
+        public override void SetUnitIsCm(bool isUnitCm)
         {
             var connectedDevice = CheckConnected();
             Run(async () => {
@@ -334,19 +291,9 @@ namespace Live.Stand.Hardware.Devices.Seldelia {
             }, "set the display unit");
         }
 
-        public float ToUnit(float inch)
-        {
-            return IsUnitCm == false ? inch : inch * 2.54f;
-        }
-
         public int ConvertToMotorPosition(float inch)
         {
             return (int) Math.Round(General.GetPositionInHALLTicks(inch * 2.54d, pitch, offset, minHeight, false));
-        }
-
-        public float ConvertToCentimeter(float height)
-        {
-            return IsUnitCm == false ? height * 2.54f : height;
         }
 
         public async Task WakeUpControlBox()
