@@ -501,8 +501,7 @@ namespace SELDELIA.Hardware.Communication.HID
             Logger?.ForContext(GetType()).Information("WakeControlBox");
             for (int trial = 0; trial < trials; trial++)
             {
-                var answer = await Request(new byte[] { WakeReport, 1, 2 }, r => r[0] == WakeReport, 1, timeout);
-                if (answer != null && answer[2] == 1) return true;
+                if (await WakeOnce(timeout)) return true;
                 await Task.Delay(timeout / 5);
             }
             return false;
@@ -520,8 +519,7 @@ namespace SELDELIA.Hardware.Communication.HID
             while (DateTime.Now < until)
             {
                 await Task.Delay(delay);
-                var answer = await Request(new byte[] { WakeReport, 1, 2 }, r => r[0] == WakeReport, 1, delay);
-                if (answer != null && answer[2] == 1) return true;
+                if (await WakeOnce(delay)) return true;
             }
             return false;
         }
@@ -655,7 +653,7 @@ namespace SELDELIA.Hardware.Communication.HID
 
         public Task<bool> MakeFirmwareRunnable(int crc, int timeout, int trials = 2)
         {
-            return MakeFirmwareRunnable(Crc(crc), timeout, trials);
+            return MakeFirmwareRunnable(Words(crc), timeout, trials);
         }
 
         /// <summary>
@@ -669,7 +667,7 @@ namespace SELDELIA.Hardware.Communication.HID
 
         public Task<bool> RunFirmware(int crc, int timeout, int trials = 2)
         {
-            return RunFirmware(Crc(crc), timeout, trials);
+            return RunFirmware(Words(crc), timeout, trials);
         }
 
         public async Task<bool> RunFirmware(byte[] crc, int timeout, int trials = 2)
@@ -1009,8 +1007,7 @@ namespace SELDELIA.Hardware.Communication.HID
             FlashMemoryAddress = flashMemoryAddress;
             for (long offset = 0; offset < firmware.MaxBytes; offset += bytesPerBlock)
             {
-                var block = new byte[(int)Math.Min(bytesPerBlock, firmware.MaxBytes - offset)];
-                Array.Copy(firmware.Raw, firmware.FirstAddress + offset, block, 0, block.Length);
+                var block = SELDELIA.Hardware.Common.Utilities.Utilities.SliceBytes(firmware.Raw, (int)(firmware.FirstAddress + offset), (int)Math.Min(bytesPerBlock, firmware.MaxBytes - offset));
                 var address = flashMemoryAddress + offset;
                 var data = new[] { (byte)address, (byte)(address >> 8), (byte)(address >> 16), (byte)(address >> 24) }.Concat(block).ToArray();
                 if (!await Acknowledged(CBConfigModeCommand.WriteFlashMemory, module, data, 3, timeout)) return false;
@@ -1182,7 +1179,14 @@ namespace SELDELIA.Hardware.Communication.HID
 
         private static bool IsData(byte[] answer) => answer != null && answer[0] == BusReport;
 
-        private static byte[] Crc(int crc) => new[] { (byte)crc, (byte)(crc >> 8) };
+        /// <summary>
+        /// Sends the wake report once; true when the box answers as awake within the timeout.
+        /// </summary>
+        private async Task<bool> WakeOnce(int timeout)
+        {
+            var answer = await Request(new byte[] { WakeReport, 1, 2 }, r => r[0] == WakeReport, 1, timeout);
+            return answer != null && answer[2] == 1;
+        }
 
         private int BootLoaderModule => InBootLoaderModuleId ?? DefaultModule;
 

@@ -35,8 +35,6 @@ namespace Live.Stand.Hardware.Devices.Seldelia {
         private const short ControlBoxModule = 1;
         private const int MinHeightParameter = 0;
         private const int AutomaticMovementParameter = 2;
-        private const byte ButtonUp = 0x10;
-        private const byte ButtonDown = 0x20;
 
         /// <summary>
         /// Time between two reads of the box's standard data while the desk moves, in milliseconds.
