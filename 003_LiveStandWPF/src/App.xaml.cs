@@ -40,9 +40,8 @@ namespace Live.Stand.WPF
         {
             base.OnStartup(e);
 
-            // Missing settings get their defaults before anything reads them.
+            // Opening the database writes the missing settings' defaults before anything reads them.
             var databaseModel = new DatabaseModel();
-            databaseModel.WriteDefaults();
 
             ILogger logger = null;
             if (databaseModel.ReadSetting(DatabaseModel.IsLoggingEnabledSettingName) == "True")

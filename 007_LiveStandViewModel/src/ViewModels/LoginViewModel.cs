@@ -94,11 +94,7 @@ namespace Live.Stand.ViewModel.ViewModels
                 return;
             }
 
-            // A custom desk serial number, when set, names the desk instead of the control box's.
-            var customDeskSerialNumber = DatabaseModel.ReadSetting(DatabaseModel.DeeskCustomDeskSerialNumberSettingName);
-            await DeeskManager.CheckInToDesk(string.IsNullOrEmpty(customDeskSerialNumber)
-                ? mainWindowViewModel.ControlBoxSerialNumber
-                : customDeskSerialNumber);
+            await DeeskManager.CheckInToDesk(mainWindowViewModel.DeeskDeskSerialNumber);
 
             DatabaseModel.WriteSetting(DatabaseModel.DeeskUserEmailSettingName, Email.Trim());
             DatabaseModel.WriteSetting(DatabaseModel.DeeskUserPasswordSettingName, password);

@@ -145,12 +145,18 @@ namespace Live.Stand.ViewModel.ViewModels
             set => ChangeProperty(ref deeskManager, value);
         }
 
-        public int CalorieDayGoal
+        public int CalorieDayGoal => ReadIntSetting(DatabaseModel.CalorieGoalSettingName);
+
+        /// <summary>
+        /// The desk's serial number at the desk-sharing service: the custom desk when one is set
+        /// (DEESK_CUSTOM_DESK_SERIAL_NUMBER), otherwise the control box's.
+        /// </summary>
+        public string DeeskDeskSerialNumber
         {
             get
             {
-                int.TryParse(DatabaseModel.ReadSetting(DatabaseModel.CalorieGoalSettingName), out var calorieGoal);
-                return calorieGoal;
+                var customDeskSerialNumber = DatabaseModel.ReadSetting(DatabaseModel.DeeskCustomDeskSerialNumberSettingName);
+                return string.IsNullOrEmpty(customDeskSerialNumber) ? ControlBoxSerialNumber : customDeskSerialNumber;
             }
         }
 
@@ -339,13 +345,12 @@ namespace Live.Stand.ViewModel.ViewModels
         }
 
         /// <summary>
-        /// Reads the desk's status at the desk-sharing service (MainWindow: every five minutes): the
-        /// custom desk when one is set, as LoginViewModel checks it in, otherwise the control box's.
+        /// Reads the desk's status at the desk-sharing service (MainWindow: every five minutes), for
+        /// the desk LoginViewModel checks in.
         /// </summary>
         public Task UpdateDeskStatusModel()
         {
-            var customDeskSerialNumber = DatabaseModel.ReadSetting(DatabaseModel.DeeskCustomDeskSerialNumberSettingName);
-            return DeeskManager.UpdateDeskStatus(string.IsNullOrEmpty(customDeskSerialNumber) ? ControlBoxSerialNumber : customDeskSerialNumber);
+            return DeeskManager.UpdateDeskStatus(DeeskDeskSerialNumber);
         }
 
         /// <summary>
