@@ -222,7 +222,7 @@ namespace Live.Stand.WPF
         public override async void CloseApp()
         {
             await MainWindowViewModel.DeeskManager.CheckOutFromDesk(
-                MainWindowViewModel.ControlBoxSerialNumber,
+                MainWindowViewModel.DeeskDeskSerialNumber,
                 MainWindowViewModel.DatabaseModel.ReadSetting(Core.DatabaseModel.DeeskUserEmailSettingName));
 
             if (Application.Current.Dispatcher != null) await Application.Current.Dispatcher.BeginInvoke(new Action(() => { Application.Current.Shutdown(); }));

@@ -9,8 +9,8 @@ namespace Live.Stand.ViewModel.ViewModels
 {
     /// <summary>
     /// The login panel for the desk-sharing service: the instance and email come from the DEESK_*
-    /// settings, and a successful login checks the desk in and saves them with the password for the
-    /// automatic login at start.
+    /// settings, and a successful login checks the desk in, saves them with the password and turns
+    /// the automatic login at start on.
     /// </summary>
     public class LoginViewModel : InpcBaseClass
     {
@@ -99,6 +99,7 @@ namespace Live.Stand.ViewModel.ViewModels
             DatabaseModel.WriteSetting(DatabaseModel.DeeskUserEmailSettingName, Email.Trim());
             DatabaseModel.WriteSetting(DatabaseModel.DeeskUserPasswordSettingName, password);
             DatabaseModel.WriteSetting(DatabaseModel.DeeskUserInstanceSettingName, Instance.Trim());
+            mainWindowViewModel.DeeskAutomaticLogin = true;
             mainWindowViewModel.DeeskLoginControlIsVisible = false;
         }
 

@@ -269,6 +269,7 @@ namespace Live.Stand.ViewModel.ViewModels
         /// <summary>
         /// Connects the device to the option ("AUTO": its first one) and writes the properties to
         /// the box; a connection other than the last one reads the positions from the box instead.
+        /// While signed in to the desk-sharing service, the desk is then checked in.
         /// </summary>
         public async Task EstablishConnection(string connectionOption)
         {
@@ -291,6 +292,9 @@ namespace Live.Stand.ViewModel.ViewModels
             SelectedConnectionOption = connectionOption;
             if (SettingsViewModel != null)
                 await SettingsViewModel.WritePropertiesToControlBox(isNewDataSource);
+
+            // A sign-in that came before the serial number was read checks the desk in now.
+            await DeeskManager.CheckInToDesk(DeeskDeskSerialNumber);
         }
 
         /// <summary>

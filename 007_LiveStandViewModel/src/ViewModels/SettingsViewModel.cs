@@ -828,7 +828,7 @@ namespace Live.Stand.ViewModel.ViewModels
             // change then logs the user out here through DeeskManagerOnPropertyChanged.
             DeeskLogoutCommand = new RelayCommand(async () =>
             {
-                await DeeskManager.CheckOutFromDesk(mainWindowViewModel.ControlBoxSerialNumber,
+                await DeeskManager.CheckOutFromDesk(mainWindowViewModel.DeeskDeskSerialNumber,
                     DatabaseModel.ReadSetting(DatabaseModel.DeeskUserEmailSettingName));
                 DeeskManager.JsonWebToken = string.Empty;
                 mainWindowViewModel.DeeskAutomaticLogin = false;

@@ -61,12 +61,15 @@ namespace LiveStand.Tests.Deesk
                     Assert.Equal(Email, program.Settings.DeeskUser);
                     Assert.False(program.Main.DeeskLoginControlIsVisible);
                     Assert.Equal(Password, program.Main.DatabaseModel.ReadSetting(DatabaseModel.DeeskUserPasswordSettingName));
-                    program.Main.DeeskAutomaticLogin = true;
+                    Assert.True(program.Main.DeeskAutomaticLogin);
+
+                    // As WindowManagerWpf.CloseApp does.
+                    await program.Main.DeeskManager.CheckOutFromDesk(program.Main.DeeskDeskSerialNumber, Email);
                 }
 
-                using (var program = await TheProgram.Start(databaseFile))
+                using (var program = await TheProgram.Start(databaseFile, false))
                 {
-                    // As MainWindow's Loaded handler does it.
+                    // As MainWindow's Loaded handler does it, before the desk has connected.
                     var login = new LoginViewModel(program.Main);
                     var database = program.Main.DatabaseModel;
                     login.Email = database.ReadSetting(DatabaseModel.DeeskUserEmailSettingName);
@@ -74,6 +77,7 @@ namespace LiveStand.Tests.Deesk
                     Assert.True(program.Main.DeeskAutomaticLogin);
                     await login.Login(database.ReadSetting(DatabaseModel.DeeskUserPasswordSettingName));
                     Assert.True(program.Settings.DeeskUserLoggedIn);
+                    await TheProgram.Until(() => server.CheckedInUser(Instance, program.Main.ControlBoxSerialNumber) == Email);
                     await program.Main.UpdateDeskStatusModel();
                     Assert.Equal(DeskStatus.checkedIn, program.Main.DeeskManager.DeskStatus);
                 }
@@ -118,17 +122,19 @@ namespace LiveStand.Tests.Deesk
                     Assert.Equal(Email, server.CheckedInUser(Instance, serialNumber));
 
                     // WindowManagerWpf.CloseApp's call.
-                    await main.DeeskManager.CheckOutFromDesk(main.ControlBoxSerialNumber,
+                    await main.DeeskManager.CheckOutFromDesk(main.DeeskDeskSerialNumber,
                         main.DatabaseModel.ReadSetting(DatabaseModel.DeeskUserEmailSettingName));
                     Assert.Null(server.CheckedInUser(Instance, serialNumber));
                     await main.UpdateDeskStatusModel();
                     Assert.Equal(DeskStatus.online, main.DeeskManager.DeskStatus);
 
+                    // A custom desk is checked in and out in place of the control box.
+                    main.DatabaseModel.WriteSetting(DatabaseModel.DeeskCustomDeskSerialNumberSettingName, "DESK-7");
                     await LogIn(main);
-                    main.DeeskAutomaticLogin = true;
+                    Assert.Equal(Email, server.CheckedInUser(Instance, "DESK-7"));
                     program.Settings.DeeskLogoutCommand.Execute(null);
                     await TheProgram.Until(() => !program.Settings.DeeskUserLoggedIn);
-                    Assert.Null(server.CheckedInUser(Instance, serialNumber));
+                    Assert.Null(server.CheckedInUser(Instance, "DESK-7"));
                     Assert.Equal(string.Empty, main.DeeskManager.JsonWebToken);
                     Assert.False(main.DeeskAutomaticLogin);
                     await main.UpdateDeskStatusModel();
