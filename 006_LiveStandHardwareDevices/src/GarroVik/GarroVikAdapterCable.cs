@@ -156,18 +156,27 @@ namespace Live.Stand.Hardware.Devices.GarroVik {
         }
 
         /// <summary>
-        /// Ends a held move, or stops an automatic move that is still running.
+        /// Ends a held move, or stops an automatic move that is still running: StopMovement sends
+        /// nothing to the box, so a held move to the position the box has reached stops it there.
+        /// With nothing moving there is nothing to end, so a repeated EndMove (MoveDeskViewModel
+        /// sends it again) cannot clear that held move before the handset has sent it.
         /// </summary>
         public void EndMove()
         {
-            if (!IsConnected) {
+            if (!IsConnected || !IsMoving) {
                 return;
             }
 
             moveNumber++;
             if (automaticMoveIsRunning) {
                 automaticMoveIsRunning = false;
-                handset.StopMovement();
+                Task.Run(async () => {
+                    handset.BeginMoveToPosition((await ReadAllSettings()).CurrentPosition[0]);
+                    await Task.Delay(PollInterval);
+                    if (!IsMoving) {
+                        handset.EndMove();
+                    }
+                });
             }
             else {
                 handset.EndMove();
@@ -318,7 +327,8 @@ namespace Live.Stand.Hardware.Devices.GarroVik {
         }
 
         /// <summary>
-        /// The handset shows an error as "E" and its number (or "hot"), and the height otherwise.
+        /// The handset shows an error as "E" and its number (or "hot"), and the height in the box's
+        /// unit otherwise.
         /// </summary>
         private void HandsetOnUpdateDisplay(Handset.HandsetDisplay handsetDisplay)
         {
@@ -326,8 +336,9 @@ namespace Live.Stand.Hardware.Devices.GarroVik {
             if (text == "hot" || text.Length > 1 && text[0] == 'E' && text.Skip(1).All(char.IsDigit)) {
                 ErrorCode = text;
             }
-            else if (double.TryParse(text, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, out _)) {
+            else if (double.TryParse(text, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, out var height)) {
                 ErrorCode = null;
+                HeightInInch = (float) (boxUnitIsCm ? height / 2.54d : height);
             }
         }
 

@@ -53,7 +53,10 @@ namespace LiveStand.Tests.Devices
             cable.EndMove();
             Assert.False(cable.IsMoving);
             await Task.Delay(600);
-            Assert.True(await HeightInCm() > start + 5);
+            // The height follows the handset's display, before anything reads the settings.
+            var shown = cable.ToUnit(cable.HeightInInch);
+            Assert.True(shown > start + 5);
+            Assert.InRange(await HeightInCm() - shown, -1f, 1f);
 
             // 30 in = 76.2 cm = 1120 impulses, 45 in = 114.3 cm = 4930 impulses.
             Assert.Equal(1120, cable.ConvertToMotorPosition(30f));
@@ -75,6 +78,17 @@ namespace LiveStand.Tests.Devices
 
             Assert.Equal(76.2f, await cable.SaveMemoryPosition(2), 1);
             Assert.Equal(30f, (await cable.ReadMemoryPositionsInInch())[2], 2);
+
+            // An automatic move stopped on the way stands still short of the slot.
+            cable.MoveToMemoryPosition(1);
+            await Task.Delay(500);
+            cable.EndMove();
+            Assert.False(cable.IsMoving);
+            await Task.Delay(600);
+            var stopped = await HeightInCm();
+            Assert.True(stopped < slots[1] * 2.54f - 5);
+            await Task.Delay(500);
+            Assert.Equal(stopped, await HeightInCm(), 1);
 
             Assert.Equal(76.2f, cable.ToUnit(30f), 3);
             cable.SetUnitIsCm(false);
