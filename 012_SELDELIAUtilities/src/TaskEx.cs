@@ -1,4 +1,5 @@
 using System;
+using System.Threading;
 using System.Threading.Tasks;
 
 namespace SELDELIA.Utilities
@@ -8,16 +9,20 @@ namespace SELDELIA.Utilities
         public static async Task<bool> WaitWhile(Func<bool> condition,
             int frequency = 25, int timeout = -1, bool throwException = true)
         {
-            // The condition is polled on the thread pool every frequency milliseconds.
+            // The condition is polled on the thread pool every frequency milliseconds, until it
+            // ends or the wait is over.
+            var waitOver = new CancellationTokenSource();
             var waitTask = Task.Run(async () =>
             {
-                while (condition()) await Task.Delay(frequency);
+                while (!waitOver.IsCancellationRequested && condition()) await Task.Delay(frequency);
             });
             object boxed = waitTask;
             // A timeout of -1 makes Task.Delay wait forever, so only the condition ends the wait.
             Task t = await Task.WhenAny(waitTask, Task.Delay(timeout));
-            // A reference comparison tells whether the polling task finished before the delay.
-            if (boxed == t) return true;
+            waitOver.Cancel();
+            // A reference comparison tells whether the polling task finished before the delay; a
+            // condition that threw rethrows here.
+            if (boxed == t) { await waitTask; return true; }
             else if (throwException) throw new TimeoutException();
             else return false;
         }
@@ -25,13 +30,15 @@ namespace SELDELIA.Utilities
         public static async Task<bool> WaitUntil(Func<bool> condition,
             int frequency = 25, int timeout = -1, bool throwException = true)
         {
+            var waitOver = new CancellationTokenSource();
             var waitTask = Task.Run(async () =>
             {
-                while (!condition()) await Task.Delay(frequency);
+                while (!waitOver.IsCancellationRequested && !condition()) await Task.Delay(frequency);
             });
             object boxed = waitTask;
             Task t = await Task.WhenAny(waitTask, Task.Delay(timeout));
-            if (boxed == t) return true;
+            waitOver.Cancel();
+            if (boxed == t) { await waitTask; return true; }
             else if (throwException) throw new TimeoutException();
             else return false;
         }

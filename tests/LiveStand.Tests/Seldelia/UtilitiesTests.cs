@@ -37,6 +37,10 @@ namespace LiveStand.Tests.Seldelia
 
             Assert.False(await TaskEx.WaitUntil(() => false, timeout: 50, throwException: false));
             await Assert.ThrowsAsync<TimeoutException>(() => TaskEx.WaitWhile(() => true, timeout: 50));
+
+            // A condition that throws is an error, not the end of the wait.
+            await Assert.ThrowsAsync<InvalidOperationException>(() => TaskEx.WaitUntil(() => throw new InvalidOperationException(), timeout: 5000));
+            await Assert.ThrowsAsync<InvalidOperationException>(() => TaskEx.WaitWhile(() => throw new InvalidOperationException(), timeout: 5000, throwException: false));
         }
 
         public class Relay
