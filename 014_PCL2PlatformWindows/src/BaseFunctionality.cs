@@ -7,7 +7,6 @@ using System.Security.AccessControl;
 using System.Security.Cryptography;
 using System.Security.Cryptography.X509Certificates;
 using System.Security.Principal;
-using System.Text;
 using System.Threading.Tasks;
 using System.Windows;
 using BondTech.HotKeyManagement.WPF._4;
@@ -116,7 +115,7 @@ namespace PCL2PlatformWindows
             using (var key = Registry.CurrentUser.CreateSubKey(@"Software\SELDELIA\LIVE.STAND\"))
             {
                 key?.SetValue("AutoStartEnabled", value, RegistryValueKind.DWord);
-                var rk = Registry.CurrentUser.OpenSubKey(@"SOFTWARE\Microsoft\Windows\CurrentVersion\Run", true);
+                using var rk = Registry.CurrentUser.OpenSubKey(@"SOFTWARE\Microsoft\Windows\CurrentVersion\Run", true);
                 if (value)
                 {
                     if (rk == null) return;
@@ -171,8 +170,7 @@ namespace PCL2PlatformWindows
                         DownloadProgressChanged?.Invoke(sender, new SelleVex.DownloadProgressChangedEventArgs(e.ProgressPercentage));
                     };
                     var fileContent = await client.DownloadDataTaskAsync(urlFile);
-                    var fileSigString = client.DownloadString(urlSignature);
-                    var fileSig = Encoding.Default.GetBytes(fileSigString);
+                    var fileSig = client.DownloadData(urlSignature);
 
                     var omtx509Cert = new X509Certificate2(@"./Resources/seldelia.crt");
                     var rsa = (RSACryptoServiceProvider)omtx509Cert.PublicKey.Key;
@@ -201,7 +199,7 @@ namespace PCL2PlatformWindows
 
                 var directoryInfo = new DirectoryInfo(info.DirectoryName ?? throw new InvalidOperationException());
                 var directorySecurity = directoryInfo.GetAccessControl();
-                directorySecurity.AddAccessRule(new FileSystemAccessRule(new SecurityIdentifier(WellKnownSidType.WorldSid, null), FileSystemRights.FullControl,
+                directorySecurity.AddAccessRule(new FileSystemAccessRule(WindowsIdentity.GetCurrent().User, FileSystemRights.FullControl,
                     InheritanceFlags.ContainerInherit | InheritanceFlags.ObjectInherit, PropagationFlags.NoPropagateInherit, AccessControlType.Allow));
                 directoryInfo.SetAccessControl(directorySecurity);
 

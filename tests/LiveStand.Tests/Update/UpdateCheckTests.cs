@@ -1,10 +1,9 @@
 using System;
 using System.IO;
-using System.Security.Cryptography;
-using System.Security.Cryptography.X509Certificates;
 using System.Text;
 using System.Threading.Tasks;
 using LiveStand.Tests.ViewModels;
+using PCL2PlatformLibrary;
 using Xunit;
 using Resources = Live.Stand.ViewModel.Resources.Resources;
 
@@ -21,9 +20,8 @@ namespace LiveStand.Tests.Update
         private const string Installer = "LiveStandSetup.cmd";
 
         /// <summary>
-        /// GetVerifiedFile turns the signature into text and back with Encoding.Default; under Mono
-        /// that is UTF-8 or ASCII, which cannot carry the signature's bytes, so it refuses even a
-        /// good signature there.
+        /// Under Mono WriteFile cannot set the folder's permissions, so the verified installer is
+        /// not written there.
         /// </summary>
         private static readonly bool IsMono = Type.GetType("Mono.Runtime") != null;
 
@@ -44,10 +42,13 @@ namespace LiveStand.Tests.Update
                 if (!IsMono)
                     return File.Exists(Marker) && !program.Windows.Has("Message " + Resources.StringDownloadError);
 
-                // As far as Mono goes: the signature is good for the certificate's key.
-                var key = (RSACryptoServiceProvider) new X509Certificate2(server.Certificate).PublicKey.Key;
-                Assert.True(key.VerifyData(InstallerBytes, CryptoConfig.MapNameToOID("SHA256"), server.Signature));
-                return program.Windows.Has("Message " + Resources.StringDownloadError);
+                if (!program.Windows.Has("Message " + Resources.StringDownloadError))
+                    return false;
+
+                // As far as Mono goes: the installer comes back verified by its signature's bytes.
+                var file = new Uri(new Uri(Resources.UpdateURL), Installer).AbsoluteUri;
+                Assert.Equal(InstallerBytes, new PlatformFetcher().FetchPlatformUnique.GetVerifiedFile(file, file + ".sig", null).Result);
+                return true;
             });
         }
 
