@@ -327,8 +327,7 @@ namespace Live.Stand.ViewModel.ViewModels
         {
             get
             {
-                // SessionModel is read without a null check here, unlike the other getters.
-                if (this.SessionModel.IsWaitingForStandUp)
+                if (this.SessionModel != null && this.SessionModel.IsWaitingForStandUp)
                 {
                     return Resources.Resources.StringMinutesTillStandUp;
                 }
@@ -497,8 +496,8 @@ namespace Live.Stand.ViewModel.ViewModels
         }
 
         /// <summary>
-        /// Used as the can-execute check of the move commands. Only CompleteEndMove clears the lock
-        /// that Move sets.
+        /// Used as the can-execute check of the move commands. CompleteEndMove, or a move command
+        /// that throws, clears the lock that Move sets.
         /// </summary>
         private bool IsUnLocked()
         {
@@ -540,7 +539,7 @@ namespace Live.Stand.ViewModel.ViewModels
         private void Move(string driveMode, ICommand command, object parameter = null)
         {
             // The lock is set before the command runs, which disables the move commands until
-            // CompleteEndMove.
+            // CompleteEndMove, or until the command throws.
             WindowManager.Instance.StartDriveDelayTimer();
             this.isLocked = true;
             try
@@ -552,6 +551,8 @@ namespace Live.Stand.ViewModel.ViewModels
             }
             catch
             {
+                WindowManager.Instance.StopDriveDelayTimer();
+                this.isLocked = false;
                 WindowManager.Instance.ShowMessageBox(Resources.Resources.StringCouldNotMoveTable);
             }
         }
@@ -599,16 +600,15 @@ namespace Live.Stand.ViewModel.ViewModels
             this.isLocked = false;
         }
 
-        private static void CloseDrivingBalloon()
+        private void CloseDrivingBalloon()
         {
-            // The continuation runs only if closing fails, and rethrows the AggregateException
-            // from a task that nothing awaits.
+            // The continuation runs only if closing fails, and logs why.
             WindowManager.Instance.CloseDrivingBalloonAsync().ContinueWith(
                 t =>
                 {
                     if (t.Exception != null)
                     {
-                        throw t.Exception;
+                        this.logger?.ForContext(this.GetType()).Error(t.Exception, "Could not close the driving balloon.");
                     }
                 },
                 TaskContinuationOptions.OnlyOnFaulted);

@@ -840,9 +840,9 @@ namespace Live.Stand.ViewModel.ViewModels
                 SelectedConnectionOption = mainWindowViewModel.SelectedConnectionOption;
                 RaisePropertyChanged("ConnectionButtonIsEnabled");
             });
-            // Connect is available only while the selection differs from the option in use.
-            ConnectCommand = new RelayCommand(ConnectAdapterDevice,
-                () => SelectedConnectionOption != mainWindowViewModel.SelectedConnectionOption);
+            // Connect is available as the button is: without a connected device, or while the
+            // selection differs from the option in use.
+            ConnectCommand = new RelayCommand(ConnectAdapterDevice, () => ConnectionButtonIsEnabled);
         }
 
         /// <summary>
@@ -1072,7 +1072,7 @@ namespace Live.Stand.ViewModel.ViewModels
 
             AdapterDevice = mainWindowViewModel.CreateAdapterDevice(AdapterDeviceFactory.AdapterDeviceType.Auto);
 
-            AdapterDevice.GetConnectionOptions();
+            ConnectionOptions = await AdapterDevice.GetConnectionOptions();
             // The selection is cleared so the user picks a connection for the new device again.
             SelectedConnectionOption = null;
             RaisePropertyChanged("ConnectionOptions");

@@ -47,6 +47,10 @@ namespace LiveStand.Tests.ViewModels
                     program.Main.AdapterDevice.Disconnect();
                     moveDesk.MoveUpwardsCommand.Execute(null);
                     Assert.True(program.Windows.Has("Message " + Resources.StringCouldNotMoveTable));
+                    // The failed move neither locks the move commands nor leaves the delay timer running.
+                    Assert.True(moveDesk.MoveUpwardsCommand.CanExecute(null));
+                    var calls = program.Windows.Calls.ToList();
+                    Assert.True(calls.LastIndexOf("StopDriveDelayTimer") > calls.LastIndexOf("StartDriveDelayTimer"));
                 }
             }
             finally
