@@ -98,7 +98,7 @@ namespace Live.Stand.WPF
                     {
                         // Handlers run on a pool task so the callback returns quickly. They run
                         // off the UI thread and may overlap.
-                        Task.Factory.StartNew(() => KeyUp());
+                        Task.Factory.StartNew(() => KeyUp?.Invoke());
                     }
                 }
             }

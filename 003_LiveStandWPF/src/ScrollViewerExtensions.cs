@@ -1,4 +1,4 @@
-using System.Collections.Generic;
+using System.Runtime.CompilerServices;
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Media;
@@ -51,9 +51,9 @@ namespace Live.Stand.WPF
 
         /// <summary>
         /// One FadeSettings per ScrollViewer, created by whichever change callback fires first for
-        /// that viewer.
+        /// that viewer. The viewers are held weakly, so a closed view is freed with its settings.
         /// </summary>
-        private static readonly Dictionary<ScrollViewer, FadeSettings> Settings = new Dictionary<ScrollViewer, FadeSettings>();
+        private static readonly ConditionalWeakTable<ScrollViewer, FadeSettings> Settings = new ConditionalWeakTable<ScrollViewer, FadeSettings>();
 
         #endregion
 
@@ -64,7 +64,7 @@ namespace Live.Stand.WPF
             s.SetValue(FadedEdgeThicknessProperty, value);
         }
 
-        public static double GetFadedEdgeThickness(ScrollViewer s, double value)
+        public static double GetFadedEdgeThickness(ScrollViewer s)
         {
             return (double)s.GetValue(FadedEdgeThicknessProperty);
         }
@@ -74,7 +74,7 @@ namespace Live.Stand.WPF
             s.SetValue(FadedEdgeFalloffSpeedProperty, value);
         }
 
-        public static double GetFadedEdgeFalloffSpeed(ScrollViewer s, double value)
+        public static double GetFadedEdgeFalloffSpeed(ScrollViewer s)
         {
             return (double)s.GetValue(FadedEdgeFalloffSpeedProperty);
         }
@@ -84,7 +84,7 @@ namespace Live.Stand.WPF
             s.SetValue(FadedEdgeOpacityProperty, value);
         }
 
-        public static double GetFadedEdgeOpacity(ScrollViewer s, double value)
+        public static double GetFadedEdgeOpacity(ScrollViewer s)
         {
             return (double)s.GetValue(FadedEdgeOpacityProperty);
         }
@@ -108,12 +108,7 @@ namespace Live.Stand.WPF
             scrollViewer.ScrollChanged += FadingScrollViewer_ScrollChanged;
             scrollViewer.SizeChanged += FadingScrollViewer_SizeChanged;
 
-            if (!Settings.ContainsKey(scrollViewer))
-            {
-                Settings.Add(scrollViewer, new FadeSettings());
-            }
-
-            Settings[scrollViewer].FadedEdgeThickness = newValue;
+            Settings.GetOrCreateValue(scrollViewer).FadedEdgeThickness = newValue;
         }
 
         public static void OnFadedEdgeFalloffSpeedChanged(DependencyObject d, DependencyPropertyChangedEventArgs e)
@@ -125,12 +120,7 @@ namespace Live.Stand.WPF
             }
 
             var newValue = (double)e.NewValue;
-            if (!Settings.ContainsKey(scrollViewer))
-            {
-                Settings.Add(scrollViewer, new FadeSettings());
-            }
-
-            Settings[scrollViewer].FadedEdgeFalloffSpeed = newValue;
+            Settings.GetOrCreateValue(scrollViewer).FadedEdgeFalloffSpeed = newValue;
         }
 
         public static void OnFadedEdgeOpacityChanged(DependencyObject d, DependencyPropertyChangedEventArgs e)
@@ -142,12 +132,13 @@ namespace Live.Stand.WPF
             }
 
             var newValue = (double)e.NewValue;
-            if (!Settings.ContainsKey(scrollViewer))
+            var settings = Settings.GetOrCreateValue(scrollViewer);
+            settings.FadedEdgeOpacity = newValue;
+            // Once the mask is built, its outer border takes the new opacity as well.
+            if (settings.OuterFadedBorder != null)
             {
-                Settings.Add(scrollViewer, new FadeSettings());
+                settings.OuterFadedBorder.Background = new SolidColorBrush(Color.FromArgb((byte)(newValue * 255), 0, 0, 0));
             }
-
-            Settings[scrollViewer].FadedEdgeOpacity = newValue;
         }
 
         /// <summary>
@@ -158,7 +149,7 @@ namespace Live.Stand.WPF
         private static void FadingScrollViewer_ScrollChanged(object sender, ScrollChangedEventArgs e)
         {
             var scrollViewer = sender as ScrollViewer;
-            var fadeSettings = Settings[scrollViewer ?? throw new System.InvalidOperationException()];
+            var fadeSettings = Settings.GetOrCreateValue(scrollViewer ?? throw new System.InvalidOperationException());
             // ScrollChanged can arrive before the first SizeChanged has built the borders; until
             // then there is nothing to move.
             if (fadeSettings.InnerFadedBorder == null)
@@ -187,7 +178,7 @@ namespace Live.Stand.WPF
         private static void FadingScrollViewer_SizeChanged(object sender, SizeChangedEventArgs e)
         {
             var scrollViewer = sender as ScrollViewer;
-            var fadeSettings = Settings[scrollViewer ?? throw new System.InvalidOperationException()];
+            var fadeSettings = Settings.GetOrCreateValue(scrollViewer ?? throw new System.InvalidOperationException());
             // The mask is built on the first SizeChanged rather than in the property callback,
             // because by then layout has run and the template part can be found. The flag is set
             // even when the part is missing, so the build is never retried.
@@ -224,7 +215,7 @@ namespace Live.Stand.WPF
         /// <returns></returns>
         private static double CalculateNewMarginBasedOnOffsetFromEdge(System.Windows.Controls.ScrollViewer scrollViewer, double edgeOffset)
         {
-            FadeSettings fadeSettings = Settings[scrollViewer];
+            FadeSettings fadeSettings = Settings.GetOrCreateValue(scrollViewer);
 
             // Example with thickness 20 and falloff speed 4: half the thickness is 10. Offset 0
             // gives -10, so the inner border reaches past the clipped outer border and that edge
@@ -264,7 +255,7 @@ namespace Live.Stand.WPF
         /// <param name="scrollViewer"></param>
         private static void BuildInnerFadedBorderEffectForOpacityMask(ScrollViewer scrollViewer)
         {
-            Settings[scrollViewer].InnerFadedBorderEffect = new BlurEffect
+            Settings.GetOrCreateValue(scrollViewer).InnerFadedBorderEffect = new BlurEffect
             {
                 RenderingBias = RenderingBias.Performance
             };
@@ -275,7 +266,7 @@ namespace Live.Stand.WPF
         /// </summary>
         private static void BuildInnerFadedBorderForOpacityMask(ScrollViewer scrollViewer)
         {
-            var settings = Settings[scrollViewer];
+            var settings = Settings.GetOrCreateValue(scrollViewer);
             settings.InnerFadedBorder = new Border
             {
                 Background = Brushes.Black,
@@ -290,7 +281,7 @@ namespace Live.Stand.WPF
         /// </summary>
         private static void BuildOuterFadedBorderForOpacityMask(ScrollViewer scrollViewer)
         {
-            FadeSettings fadeSettings = Settings[scrollViewer];
+            FadeSettings fadeSettings = Settings.GetOrCreateValue(scrollViewer);
             // Maps opacity 0..1 to alpha 0..255 with truncation, so 0.5 gives 127. This alpha is
             // how much content shows at a fully faded edge, while the opaque black inner border
             // shows content fully.
@@ -310,7 +301,7 @@ namespace Live.Stand.WPF
         /// </summary>
         private static void SetOpacityMaskOfScrollContainer(ScrollViewer scrollViewer)
         {
-            var settings = Settings[scrollViewer];
+            var settings = Settings.GetOrCreateValue(scrollViewer);
             var opacityMask = new VisualBrush
             {
                 Visual = settings.OuterFadedBorder

@@ -144,8 +144,8 @@ namespace Live.Stand.WPF
                 }
             }
 
-            // Each call adds another subscription. Calling this more than once makes a single
-            // hotkey press run the handler once per subscription.
+            // Removed first, so a repeated call keeps a single subscription.
+            hotKeyManager.GlobalHotKeyPressed -= myHotKeyManager_GlobalHotKeyPressed;
             hotKeyManager.GlobalHotKeyPressed += myHotKeyManager_GlobalHotKeyPressed;
         }
 
@@ -243,10 +243,10 @@ namespace Live.Stand.WPF
 
                     // TransformToDevice M11 and M22 are the scale factors, for example 1.25 at 120
                     // DPI. Dividing the working area by them converts device pixels into WPF
-                    // units. If no composition target exists they stay 0.0, and the division gives
-                    // infinity.
+                    // units. If no composition target exists yet (the window has never been shown)
+                    // they stay 1.0, as at 96 DPI.
                     var p = PresentationSource.FromVisual(mainWindow ?? throw new InvalidOperationException());
-                    double dpiXDevice = 0.0, dpiYDevice = 0.0;
+                    double dpiXDevice = 1.0, dpiYDevice = 1.0;
                     if (p?.CompositionTarget != null)
                     {
                         dpiXDevice = p.CompositionTarget.TransformToDevice.M11;
@@ -316,9 +316,10 @@ namespace Live.Stand.WPF
 
         public override async Task CloseDrivingBalloonAsync()
         {
-            // The balloon is captured before the delay, so the one open now is closed even if
-            // another balloon is shown during the 1.5 s wait.
-            var currentDrivingBalloon = balloonControl;
+            // The driving balloon is read on the dispatcher, behind a show that is still queued, and
+            // before the delay, so the one open now is closed even if another balloon is shown
+            // during the 1.5 s wait.
+            var currentDrivingBalloon = await Application.Current.Dispatcher.InvokeAsync(() => drivingBalloonControl);
             await Task.Delay(1500);
 
             if (Application.Current.Dispatcher != null)
@@ -453,8 +454,9 @@ namespace Live.Stand.WPF
         public override void StartDriveDelayTimer()
         {
             // One-shot, 10 s. If StopDriveDelayTimer is not called within that time, the
-            // desk-not-reacting message is shown. Each start creates a new timer, and an earlier
-            // one is not stopped here.
+            // desk-not-reacting message is shown. Each start creates a new timer and disposes an
+            // earlier one.
+            driveDelayTimer?.Dispose();
             driveDelayTimer = new Timer
             {
                 Interval = 10000,
@@ -547,6 +549,8 @@ namespace Live.Stand.WPF
             timedDriveTimer.Stop();
             timedDriveTimer.Elapsed -= timedTimeoutHandler;
             gkh.KeyUp -= StopTimedDrive;
+            // The timeout of a drive to a position ends here too, so its key-up handler goes as well.
+            gkh.KeyUp -= StopTimedDriveToPosition;
 
             _moveDeskViewModel.EndMoveCommand.Execute(null);
 
