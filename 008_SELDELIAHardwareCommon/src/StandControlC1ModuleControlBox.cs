@@ -1,5 +1,6 @@
 using SELDELIA.Hardware.Common.Interfaces;
 using System.Collections.Generic;
+using System.Linq;
 
 namespace SELDELIA.Hardware.Common
 {
@@ -76,10 +77,10 @@ namespace SELDELIA.Hardware.Common
         private byte _error2;
         private byte _error3;
         /// <summary>
-        /// This list is only ever added to, never cleared. Setting an error byte again, even to the
-        /// same value, adds its codes a second time, and codes from earlier reads stay in the list.
+        /// One list for each error byte. Setting a byte replaces its codes, so a code is listed once
+        /// and goes when its bit clears.
         /// </summary>
-        private readonly List<StandControlC1Error> _errors = new List<StandControlC1Error>();
+        private readonly List<StandControlC1Error>[] _errors = { new List<StandControlC1Error>(), new List<StandControlC1Error>(), new List<StandControlC1Error>() };
 
         private int _position;
 
@@ -130,8 +131,8 @@ namespace SELDELIA.Hardware.Common
         }
 
         /// <summary>
-        /// Each set bit maps to one controller error code, added in bit order from 0 to 7. A value
-        /// of 0 adds nothing.
+        /// Each set bit maps to one controller error code, added in bit order from 0 to 7. They
+        /// replace the byte's earlier codes, so a value of 0 leaves none.
         /// </summary>
         public byte Error1 {
             get
@@ -141,61 +142,62 @@ namespace SELDELIA.Hardware.Common
             set
             {
                 _error1 = value;
+                _errors[0].Clear();
 
                 // C34
                 if((_error1 & (int)StandControlC1Error1.BlockadeMotor1CurrentTooHigh)
                     == (int)StandControlC1Error1.BlockadeMotor1CurrentTooHigh)
                 {
-                    _errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C34));
+                    _errors[0].Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C34));
                 }
 
                 // C35
                 if ((_error1 & (int)StandControlC1Error1.BlockadeMotor2CurrentTooHigh)
                     == (int)StandControlC1Error1.BlockadeMotor2CurrentTooHigh)
                 {
-                    _errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C35));
+                    _errors[0].Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C35));
                 }
 
                 // C30
                 if ((_error1 & (int)StandControlC1Error1.BlockadeMotor1Mean)
                     == (int)StandControlC1Error1.BlockadeMotor1Mean)
                 {
-                    _errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C30));
+                    _errors[0].Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C30));
                 }
 
                 // C31
                 if ((_error1 & (int)StandControlC1Error1.BlockadeMotor2Mean)
                     == (int)StandControlC1Error1.BlockadeMotor2Mean)
                 {
-                    _errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C31));
+                    _errors[0].Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C31));
                 }
 
                 // C71
                 if ((_error1 & (int)StandControlC1Error1.BlockadeMotor1TooSlow)
                     == (int)StandControlC1Error1.BlockadeMotor1TooSlow)
                 {
-                    _errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C71));
+                    _errors[0].Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C71));
                 }
 
                 // C72
                 if ((_error1 & (int)StandControlC1Error1.BlockadeMotor2TooSlow)
                     == (int)StandControlC1Error1.BlockadeMotor2TooSlow)
                 {
-                    _errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C72));
+                    _errors[0].Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C72));
                 }
 
                 // C21
                 if ((_error1 & (int)StandControlC1Error1.BlockadeMotor1StrainGaugeSensor)
                     == (int)StandControlC1Error1.BlockadeMotor1StrainGaugeSensor )
                 {
-                    _errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C21));
+                    _errors[0].Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C21));
                 }
 
                 // C22
                 if ((_error1 & (int)StandControlC1Error1.BlockadeMotor2StrainGaugeSensor)
                     == (int)StandControlC1Error1.BlockadeMotor2StrainGaugeSensor)
                 {
-                    _errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C22));
+                    _errors[0].Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C22));
                 }
             }
         }
@@ -212,61 +214,62 @@ namespace SELDELIA.Hardware.Common
             set
             {
                 _error2 = value;
+                _errors[1].Clear();
 
                 // C40
                 if((_error2 & (int)StandControlC1Error2.SensorModuleError)
                     == (int)StandControlC1Error2.SensorModuleError)
                 {
-                    _errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C40));
+                    _errors[1].Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C40));
                 }
 
                 // C26
                 if ((_error2 & (int)StandControlC1Error2.BlockadeExternalDigitalStrainGaugeSensor)
                     == (int)StandControlC1Error2.BlockadeExternalDigitalStrainGaugeSensor)
                 {
-                    _errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C26));
+                    _errors[1].Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C26));
                 }
 
                 // C61
                 if ((_error2 & (int)StandControlC1Error2.BlockadeTimeout)
                     == (int)StandControlC1Error2.BlockadeTimeout)
                 {
-                    _errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C61));
+                    _errors[1].Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C61));
                 }
 
                 // C38
                 if ((_error2 & (int)StandControlC1Error2.PositionDifferenceMotor1UndMotor2)
                     == (int)StandControlC1Error2.PositionDifferenceMotor1UndMotor2)
                 {
-                    _errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C38));
+                    _errors[1].Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C38));
                 }
 
                 // C39
                 if ((_error2 & (int)StandControlC1Error2.PositionDifferenceOtherModules)
                     == (int)StandControlC1Error2.PositionDifferenceOtherModules)
                 {
-                    _errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C39));
+                    _errors[1].Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C39));
                 }
 
                 // C81
                 if ((_error2 & (int)StandControlC1Error2.VoltageTooLow)
                     == (int)StandControlC1Error2.VoltageTooLow)
                 {
-                    _errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C81));
+                    _errors[1].Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C81));
                 }
 
                 // C82
                 if ((_error2 & (int)StandControlC1Error2.VoltageTooHigh)
                     == (int)StandControlC1Error2.VoltageTooHigh)
                 {
-                    _errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C82));
+                    _errors[1].Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C82));
                 }
 
                 // C15
                 if ((_error2 & (int)StandControlC1Error2.NoPulses)
                     == (int)StandControlC1Error2.NoPulses)
                 {
-                    _errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C15));
+                    _errors[1].Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C15));
                 }
             }
         }
@@ -283,61 +286,62 @@ namespace SELDELIA.Hardware.Common
             set
             {
                 _error3 = value;
+                _errors[2].Clear();
 
                 // C01
                 if((_error3 & (int)StandControlC1Error3.ShortCircuitMotor1)
                     == (int)StandControlC1Error3.ShortCircuitMotor1)
                 {
-                    _errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C01));
+                    _errors[2].Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C01));
                 }
 
                 // C02
                 if ((_error3 & (int)StandControlC1Error3.ShortCircuitMotor2)
                     == (int)StandControlC1Error3.ShortCircuitMotor2)
                 {
-                    _errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C02));
+                    _errors[2].Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C02));
                 }
 
                 // C11
                 if ((_error3 & (int)StandControlC1Error3.CableUnpluggedMotor1)
                     == (int)StandControlC1Error3.CableUnpluggedMotor1)
                 {
-                    _errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C11));
+                    _errors[2].Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C11));
                 }
 
                 // C12
                 if ((_error3 & (int)StandControlC1Error3.CableUnpluggedMotor2)
                     == (int)StandControlC1Error3.CableUnpluggedMotor2)
                 {
-                    _errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C12));
+                    _errors[2].Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C12));
                 }
 
                 // C52
                 if ((_error3 & (int)StandControlC1Error3.ButtonStuckButtonUpwards)
                     == (int)StandControlC1Error3.ButtonStuckButtonUpwards)
                 {
-                    _errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C52));
+                    _errors[2].Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C52));
                 }
 
                 // C53
                 if ((_error3 & (int)StandControlC1Error3.ButtonStuckButtonDownwards)
                     == (int)StandControlC1Error3.ButtonStuckButtonDownwards)
                 {
-                    _errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C53));
+                    _errors[2].Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C53));
                 }
 
                 // C51
                 if ((_error3 & (int)StandControlC1Error3.CommandContradiction)
                     == (int)StandControlC1Error3.CommandContradiction)
                 {
-                    _errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C51));
+                    _errors[2].Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C51));
                 }
 
                 // C27
                 if ((_error3 & (int)StandControlC1Error3.BlockadeStrainGaugeBus)
                     == (int)StandControlC1Error3.BlockadeStrainGaugeBus)
                 {
-                    _errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C27));
+                    _errors[2].Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C27));
                 }
             }
         }
@@ -346,9 +350,8 @@ namespace SELDELIA.Hardware.Common
         {
             get
             {
-                // This returns the live list, so a caller that casts it back to a List can change
-                // the module's error state.
-                return this._errors;
+                // The codes of Error1, Error2 and Error3, in this order.
+                return this._errors.SelectMany(errors => errors);
             }
         }
     }

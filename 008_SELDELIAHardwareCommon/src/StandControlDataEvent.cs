@@ -10,7 +10,7 @@ namespace SELDELIA.Hardware.Common
     /// <summary>
     /// Eintrag aus dem Ereignisspeicher des Stand.Control C1
     /// </summary>
-    public class StandControlDataEvent
+    public class StandControlDataEvent : IEquatable<StandControlDataEvent>
     {
         public enum Bitfield2
         {
@@ -208,9 +208,8 @@ namespace SELDELIA.Hardware.Common
         }
 
         /// <summary>
-        /// This does not override Equals(object), so List.Contains in AddDataEvent uses reference
-        /// equality and does not call this method. Passing a null other throws a
-        /// NullReferenceException.
+        /// Entries with the same Timestamp are equal; List.Contains in AddDataEvent uses this through
+        /// IEquatable. Passing a null other throws a NullReferenceException.
         /// </summary>
         public bool Equals(StandControlDataEvent other)
         {
@@ -242,8 +241,8 @@ namespace SELDELIA.Hardware.Common
         public StandControlC1LifeData LifeData { get; set; }
 
         /// <summary>
-        /// Duplicate checking depends on List.Contains, so a second instance with the same
-        /// Timestamp is still added.
+        /// Duplicate checking depends on List.Contains, so an entry with the Timestamp of one in the
+        /// log is not added again.
         /// </summary>
         public bool AddDataEvent(StandControlDataEvent dataEvent)
         {

@@ -62,6 +62,8 @@ namespace SELDELIA.Hardware.Common.Entities
             using (var sr = new StreamReader(fileStream))
             {
                 for (var i = 0; i < Size;) Raw[i++] = 0xFF; // default to non-programmed
+                M1 = M2 = 0; // a second load searches and sums anew
+                CRC = 0;
 
                 uint ela = 0; // start with 0 extended linear address
 
@@ -81,7 +83,7 @@ namespace SELDELIA.Hardware.Common.Entities
                         if (rem.Length < 5 || rem[0] > mab.Length || rem.Length < 5 + rem[0]) // record too short for its length field
                         {
                             Logger?.Error($"# {GetType()}: Invalid record length.");
-                            return;
+                            throw new InvalidDataException("Invalid record length.");
                         }
 
                         uint length = rem[0]; // length is first byte
@@ -118,12 +120,13 @@ namespace SELDELIA.Hardware.Common.Entities
                         if (((cs + checksum) & 0xff) != 0) // if the lower byte is not zero, the record is corrupt
                         {
                             Logger?.Error($"# {GetType()}: Error in check value.");
-                            return;
+                            throw new InvalidDataException("Error in check value.");
                         }
 
                         if (type == 4) // extended linear address
                         {
                             ela = (uint) (mab[0] << 8 | mab[1]);
+                            continue; // an address, not data of the image
                         }
                         else if (type == 0 && ela == 1)
                         {
@@ -131,12 +134,13 @@ namespace SELDELIA.Hardware.Common.Entities
                                 Logger?.Information($"# {GetType()}: User ID data found. Ignored.");
                             else if (address == 14)
                                 Logger?.Information($"# {GetType()}: Configuration bits found. Ignored.");
+                            continue; // the upper segment is not part of the image
                         }
 
                         if ((ulong) address + length > (ulong) Raw.Length) // record does not fit into the memory image
                         {
                             Logger?.Error($"# {GetType()}: Record address out of range.");
-                            return;
+                            throw new InvalidDataException("Record address out of range.");
                         }
 
                         for (var i = 0; i < length; ++i)
@@ -148,7 +152,7 @@ namespace SELDELIA.Hardware.Common.Entities
                         {
                             Logger?.Information($"# {GetType()}: File loaded.");
 
-                            for (var i = FirstAddress; i < Size; i++)
+                            for (var i = FirstAddress; i + 4 * Factor <= Size; i++)
                                 if (Raw[i] == Magic1[0] && Convert.ToBoolean(M1) == false)
                                 {
                                     M1 = i;
@@ -157,7 +161,7 @@ namespace SELDELIA.Hardware.Common.Entities
                                             M1 = 0;
                                 }
 
-                            for (var i = FirstAddress; i < Size; i++)
+                            for (var i = FirstAddress; i + 4 * Factor <= Size; i++)
                                 if (Raw[i] == Magic2[0] && Convert.ToBoolean(M2) == false)
                                 {
                                     M2 = i;
@@ -169,7 +173,7 @@ namespace SELDELIA.Hardware.Common.Entities
                             if (M1 == 0 || M2 == 0) // No Version found!
                             {
                                 Logger?.Error($"# {GetType()}: Version information not found.");
-                                return;
+                                throw new InvalidDataException("Version information not found.");
                             }
 
                             M1 += 4 * Factor; //for next line
@@ -191,7 +195,7 @@ namespace SELDELIA.Hardware.Common.Entities
                                 if (Raw[i] != 0xff)
                                 {
                                     Logger?.Error($"# {GetType()}: Data above the flash limit.");
-                                    return;
+                                    throw new InvalidDataException("Data above the flash limit.");
                                 }
 
                             for (var i = FirstAddress; i < FirstAddress + MaxBytes; i++) // checksum calculation for the software

@@ -96,6 +96,10 @@ namespace LiveStand.Tests.Seldelia
             box.Error3 = 0x10;
             Assert.Equal(new[] { Code.C34, Code.C22, Code.C81, Code.C52 }, box.Errors.Cast<StandControlC1Error>().Select(e => e.ErrorCode).ToArray());
             Assert.Equal("C34", box.Errors.First().ToString());
+            // Read again, a byte's codes are replaced, and a cleared byte leaves none.
+            box.Error1 = 0x01;
+            box.Error2 = 0;
+            Assert.Equal(new[] { Code.C34, Code.C52 }, box.Errors.Cast<StandControlC1Error>().Select(e => e.ErrorCode).ToArray());
         }
 
         [Fact]
@@ -110,6 +114,7 @@ namespace LiveStand.Tests.Seldelia
             var second = new StandControlDataEvent { Timestamp = 20 };
             Assert.True(log.AddDataEvent(first));
             Assert.False(log.AddDataEvent(first));
+            Assert.False(log.AddDataEvent(new StandControlDataEvent { Timestamp = 10 }));
             Assert.True(log.AddDataEvent(second));
             log.SortDataEvents();
             Assert.Equal(new[] { second, first }, log.DataEvents);

@@ -10,7 +10,7 @@ namespace LiveStand.Tests.Seldelia
 {
     public class FirmwareTests
     {
-        /// <summary>One Intel HEX data line (type 0) or end-of-file line (type 1).</summary>
+        /// <summary>One Intel HEX data line (type 0), end-of-file line (type 1) or extended linear address (type 4).</summary>
         public static string Record(int address, int type, params byte[] data)
         {
             var bytes = new[] { (byte)data.Length, (byte)(address >> 8), (byte)address, (byte)type }.Concat(data).ToArray();
@@ -56,7 +56,9 @@ namespace LiveStand.Tests.Seldelia
             var stream = Hex(
                 Record(2548, 0, 0x40, 0x34, 0, 0x34, 0, 0x34, 0, 0x34, 0x08, 0x34, 0, 0x34),
                 Record(2566, 0, (byte)'B', 0x34, 0x21, 0x34, 0, 0, 0x3C, 0x34, 0x3C, 0x34, 0x3C, 0x34, 0x3A, 0x34,
-                    (byte)'O', 0x34, (byte)'K', 0x34, 0x3A, 0x34, 0x3E, 0x34, 0x3E, 0x34, 0x3E, 0x34));
+                    (byte)'O', 0x34, (byte)'K', 0x34, 0x3A, 0x34, 0x3E, 0x34, 0x3E, 0x34, 0x3E, 0x34),
+                // The upper segment's user ID and configuration bits are not part of the image.
+                Record(0, 4, 0, 1), Record(0, 0, 0x12, 0x34), Record(14, 0, 0x84, 0x3F));
             var firmware = new FirmwarePic16(stream);
 
             Assert.Equal("OK", firmware.Project);
@@ -72,6 +74,7 @@ namespace LiveStand.Tests.Seldelia
             }
             Assert.Equal(expected, firmware.CRC);
             Assert.Equal(0x34 & 0x3F, firmware.Raw[2567]);
+            Assert.All(firmware.Raw.Take(16), b => Assert.Equal(0xFF, b));
         }
 
         [Fact]
@@ -80,10 +83,7 @@ namespace LiveStand.Tests.Seldelia
             string good = Record(10247, 0, 0x40, 0, 0, 0);
             string bad = good.Substring(0, good.Length - 2) + "00";
 
-            var firmware = new FirmwarePic3264K(Hex(bad));
-
-            Assert.Null(firmware.Project);
-            Assert.Equal(0, firmware.CRC);
+            Assert.Throws<InvalidDataException>(() => new FirmwarePic3264K(Hex(bad)));
         }
 
         [Fact]
