@@ -58,7 +58,7 @@ namespace SELDELIA.Hardware.UseCases.Collecting
             // Config mode is entered before the list is cleared and the timer enabled, so no
             // sample is taken outside config mode.
             await _adapterDevice.EnterConfigMode(Logger);
-            _adcValuesList.Clear();
+            lock (_adcValuesList) _adcValuesList.Clear();
             StartDate = DateTime.Now;
             _collectTimer.Enabled = true;
         }
@@ -75,8 +75,8 @@ namespace SELDELIA.Hardware.UseCases.Collecting
         public IList GetResult()
         {
             Logger?.ForContext(GetType()).Information("GetResult");
-            // Returns the live list, so later collection changes what the caller holds.
-            return _adcValuesList;
+            // Returns a copy, as timer ticks on other threads go on adding to the list.
+            lock (_adcValuesList) return new List<IAdcValues>(_adcValuesList);
         }
 
         private void AddAdcValues (IAdcValues adcValues)
@@ -88,7 +88,7 @@ namespace SELDELIA.Hardware.UseCases.Collecting
             }
             // Example: a sample 1.5 s after Start gets 1500.
             double timeReferenceInMillis = DateTime.Now.Subtract(StartDate).TotalMilliseconds;
-            _adcValuesList.Add(new AdcValuesWithTimeReference(timeReferenceInMillis, adcValues));
+            lock (_adcValuesList) _adcValuesList.Add(new AdcValuesWithTimeReference(timeReferenceInMillis, adcValues));
         }
 
     }

@@ -138,6 +138,8 @@ namespace LiveStand.Tests.Hid
                 var collecting = new CollectingAdcValuesUseCase(desk.Device) { CollectPredicate = v => v.UNetzteil > 20 };
                 collecting.Start();
                 await SimulatedDesk.Until(() => collecting.GetResult().Count >= 3);
+                // The result can be read through while the collecting goes on.
+                foreach (var reading in collecting.GetResult()) await Task.Delay(100);
                 collecting.Stop();
 
                 var readings = collecting.GetResult().Cast<AdcValuesWithTimeReference>().ToList();
