@@ -407,7 +407,7 @@ Public Class VirtualHandset
         FLT_SFTYSWITCH_LOWER_M3 = 15388
         FLT_SFTYSWITCH_LOWER_M4 = 15389
         FLT_SFTYSWITCH_LOWER_M5 = 15390
-        FLT_SFTYSWITCH_LOWER_M6 = 3103
+        FLT_SFTYSWITCH_LOWER_M6 = 15391
         FLT_SFTYSWITCH_LOWER_M7 = 15392
         FLT_SFTYSWITCH_LOWER_M8 = 15393
         FLT_SFTYSWITCH_LOWER_M9 = 15394
@@ -698,7 +698,8 @@ Public Class VirtualHandset
     End Sub
 
     Public Overloads Sub Dispose() Implements IDisposable.Dispose
-
+        ' Stops the background thread and closes the port of a connected handset.
+        Disconnect()
     End Sub
 
     Public Function GetAvailableComPorts() As String()

@@ -70,6 +70,12 @@ Public Class VirtualHandsetTests
         Assert.Equal(-5, Handset.Disconnect())
         Assert.Equal(-20, Handset.Connect("COM_NONE"))
         Assert.False(Handset.IsConnected())
+        ' Disposed, a connected handset lets go of its port
+        Assert.Equal(0, Handset.Connect(Port))
+        Handset.Dispose()
+        Dim Other As New VirtualHandset()
+        Assert.Equal(0, Other.Connect(Port))
+        Assert.Equal(0, Other.Disconnect())
     End Sub
 
     <Fact>
