@@ -56,7 +56,8 @@ namespace Live.Stand.Hardware.Devices {
         #region Public Methods
         public void StartListeningForDevices() {
             // The 3000 passed here is the poll interval in milliseconds, so a plug or unplug can
-            // take up to about three seconds to be reported.
+            // take up to about three seconds to be reported. An earlier listener is released first.
+            DeviceListener?.Dispose();
             DeviceListener = new DeviceListener(deviceDefinitions, 3000);
             DeviceListener.DeviceDisconnected += DeviceDisconnected;
             DeviceListener.DeviceInitialized += DeviceInitialized;
