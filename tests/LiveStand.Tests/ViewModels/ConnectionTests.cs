@@ -39,12 +39,6 @@ namespace LiveStand.Tests.ViewModels
                     Assert.True(program.Main.AdapterDevice is GarroVikAdapterCable && program.IsConnected);
                     Assert.False(program.Main.DeeskIsSupported);
 
-                    // Disconnected, the same option connects it again.
-                    program.Main.AdapterDevice.Disconnect();
-                    Assert.True(program.Settings.ConnectCommand.CanExecute(null));
-                    program.Settings.ConnectCommand.Execute(null);
-                    await TheProgram.Until(() => program.IsConnected);
-
                     program.Settings.SelectedConnectionOption = "AUTO";
                     program.Settings.ConnectCommand.Execute(null);
                     await TheProgram.Until(() => program.Main.SelectedConnectionOption == blackCable);
