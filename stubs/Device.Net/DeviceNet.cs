@@ -1,5 +1,5 @@
 // Stand-in for Device.Net (the package is not served here): the members that
-// Live.Stand.Hardware.Devices (006) and SELDELIA.Hardware.Communication.HID (010) call. Devices are
+// Live.Stand.Hardware.Devices and SELDELIA.Hardware.Communication.HID call. Devices are
 // "attached" by a device stand-in (for example the simulated STAND.CONNECT CC) through
 // DeviceManager.Current.Attach/Detach, which play the part of plugging a cable in and out.
 using System;

@@ -1,5 +1,5 @@
 // Stand-in for Hid.Net (the package is not served here): the HID device interface that
-// SELDELIA.Hardware.Communication.HID (010) reads and writes reports through.
+// SELDELIA.Hardware.Communication.HID reads and writes reports through.
 using System.Threading.Tasks;
 using Device.Net;
 
