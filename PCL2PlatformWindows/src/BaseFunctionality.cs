@@ -88,13 +88,10 @@ namespace PCL2PlatformWindows
         {
             if (new FileInfo(Path.Combine(SystemInformationPath, systemInformationFileName)).Exists)
             {
-                string text;
                 using (var reader = new StreamReader(Path.Combine(SystemInformationPath, systemInformationFileName)))
                 {
-                    text = reader.ReadToEnd();
+                    return reader.ReadToEnd();
                 }
-
-                return text;
             }
 
             return "";
@@ -115,15 +112,15 @@ namespace PCL2PlatformWindows
             using (var key = Registry.CurrentUser.CreateSubKey(@"Software\SELDELIA\LIVE.STAND\"))
             {
                 key?.SetValue("AutoStartEnabled", value, RegistryValueKind.DWord);
-                using var rk = Registry.CurrentUser.OpenSubKey(@"SOFTWARE\Microsoft\Windows\CurrentVersion\Run", true);
+                using var runKey = Registry.CurrentUser.OpenSubKey(@"SOFTWARE\Microsoft\Windows\CurrentVersion\Run", true);
                 if (value)
                 {
-                    if (rk == null) return;
-                    rk.SetValue("LIVE.STAND-Autostart", $@"""{AppDomain.CurrentDomain.BaseDirectory}{AppDomain.CurrentDomain.FriendlyName}"" /autostart");
+                    if (runKey == null) return;
+                    runKey.SetValue("LIVE.STAND-Autostart", $@"""{AppDomain.CurrentDomain.BaseDirectory}{AppDomain.CurrentDomain.FriendlyName}"" /autostart");
                 }
-                else if (rk?.GetValue("LIVE.STAND-Autostart") != null)
+                else if (runKey?.GetValue("LIVE.STAND-Autostart") != null)
                 {
-                    rk.DeleteValue("LIVE.STAND-Autostart");
+                    runKey.DeleteValue("LIVE.STAND-Autostart");
                 }
             }
         }
@@ -152,10 +149,10 @@ namespace PCL2PlatformWindows
             }
             else
             {
-                var outlook = new Mapi();
-                outlook.AddRecipientTo(recipient);
-                outlook.AddAttachment(attachment);
-                outlook.SendMailPopup(subject, @body);
+                var mapi = new Mapi();
+                mapi.AddRecipientTo(recipient);
+                mapi.AddAttachment(attachment);
+                mapi.SendMailPopup(subject, body);
             }
         }
 

@@ -45,7 +45,7 @@ namespace PCL2PlatformWindows
             return SendMail(subject, body, MapiLogonUi | MapiDialog);
         }
 
-        private int SendMail(string subject, string body, int how)
+        private int SendMail(string subject, string body, int flags)
         {
             var message = new MapiMessage { Subject = subject, NoteText = body };
             var recipients = recipientsTo.ConvertAll(email => new MapiRecipDesc { RecipClass = MapiTo, Name = email, Address = "SMTP:" + email });
@@ -56,7 +56,7 @@ namespace PCL2PlatformWindows
                 message.RecipCount = recipients.Count;
                 message.Files = AllocArray(files);
                 message.FileCount = files.Count;
-                return MAPISendMail(IntPtr.Zero, IntPtr.Zero, message, how, 0);
+                return MAPISendMail(IntPtr.Zero, IntPtr.Zero, message, flags, 0);
             }
             finally
             {
