@@ -14,10 +14,10 @@ namespace PCL2PlatformLibrary
             {
                 // Each read of this property creates a new instance, so callers do not share one
                 // object.
-                IBaseFunctionality obj = CreatePlatformObject();
-                if (obj != null)
+                IBaseFunctionality platform = CreatePlatformObject();
+                if (platform != null)
                 {
-                    return obj;
+                    return platform;
                 }
                 else
                 {
