@@ -178,20 +178,20 @@ namespace Live.Stand.Core
             using (var innerCommand = new SqliteCommand(querySQL, outerConnection))
             {
               int weekday = firstEntryIndex - day;
-              int todaysCalories = 0;
+              int dayCalories = 0;
               try
               {
                 // The stored value is truncated to an int, so 12.9 becomes 12.
-                todaysCalories = (int)(double)innerCommand.ExecuteScalar();
+                dayCalories = (int)(double)innerCommand.ExecuteScalar();
               }
               catch (Exception e) // query cannot be executed because there is no entry yet for today
               {
                 this.logger?.ForContext(GetType()).Error(e, $"No entry found for weekday {weekday}.");
               }
-              this.logger?.ForContext(GetType()).Debug($"Weekday: {weekday} / Calories: {todaysCalories}");
+              this.logger?.ForContext(GetType()).Debug($"Weekday: {weekday} / Calories: {dayCalories}");
               // Each day is written at its weekday index, counting back from today's slot at
               // firstEntryIndex.
-              weeklyCalories[weekday] = todaysCalories;
+              weeklyCalories[weekday] = dayCalories;
             }
           }
         }
@@ -227,16 +227,16 @@ namespace Live.Stand.Core
             string querySQL = string.Format("SELECT TOTAL(caloriesCount) FROM caloriesStats WHERE entryDate >= '{0:yyyy-MM-dd}' AND entryDate <= '{1:yyyy-MM-dd}'", firstDayOfMonth, lastMonthDay);
             using (var innerCommand = new SqliteCommand(querySQL, outerConnection))
             {
-              int todaysCalories = 0;
+              int monthCalories = 0;
               try
               {
-                todaysCalories = (int)(double)innerCommand.ExecuteScalar();
+                monthCalories = (int)(double)innerCommand.ExecuteScalar();
               }
               catch (Exception e) // query cannot be executed because there is no entry yet for today
               {
                 this.logger?.ForContext(GetType()).Error(e, $"No entries found for the month {month}.");
               }
-              monthlyCalories[lastMonthIndex - month] = todaysCalories;
+              monthlyCalories[lastMonthIndex - month] = monthCalories;
             }
           }
         }
