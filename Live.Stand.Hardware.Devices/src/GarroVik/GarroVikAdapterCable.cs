@@ -252,7 +252,7 @@ namespace Live.Stand.Hardware.Devices.GarroVik {
             CheckCalibration();
             var value = displayData.LowerDisplayValue + (displayData.UpperDisplayValue - displayData.LowerDisplayValue) *
                 (motorPosition - displayData.ImpulsesForLowerDisplay) /
-                (double) (displayData.ImpulsesForUpperDisplay - displayData.ImpulsesForLowerDisplay);
+                (displayData.ImpulsesForUpperDisplay - displayData.ImpulsesForLowerDisplay);
             return (float) (boxUnitIsCm ? value / 2.54d : value);
         }
 
