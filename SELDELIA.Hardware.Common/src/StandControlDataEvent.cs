@@ -120,14 +120,14 @@ namespace SELDELIA.Hardware.Common
         public List<StandControlC1Error> Errors { get; } = new List<StandControlC1Error>();
 
         /// <summary>
-        /// Decodes the error byte of event-log field number num (2, 3 or 4). Any other num returns
-        /// an empty list. The bit masks here match Bitfield2 to Bitfield4.
+        /// Decodes the error byte of event-log field number fieldNumber (2, 3 or 4). Any other
+        /// fieldNumber returns an empty list. The bit masks here match Bitfield2 to Bitfield4.
         /// </summary>
-        public static List<StandControlC1Error> ExtractErrorsFromEventData(int num, byte errorData)
+        public static List<StandControlC1Error> ExtractErrorsFromEventData(int fieldNumber, byte errorData)
         {
             List<StandControlC1Error> errors = new List<StandControlC1Error>();
 
-            switch (num)
+            switch (fieldNumber)
             {
                 case 2:
                     if ((errorData & 1) == 1)
