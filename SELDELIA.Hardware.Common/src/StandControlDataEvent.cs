@@ -130,73 +130,73 @@ namespace SELDELIA.Hardware.Common
             switch (fieldNumber)
             {
                 case 2:
-                    if ((errorData & 1) == 1)
+                    if ((errorData & (int)Bitfield2.BlockadeMotor1CurrentTooHigh) == (int)Bitfield2.BlockadeMotor1CurrentTooHigh)
                     {
                         errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C34));
                     }
 
                     // Bit 2 (MovesUpwards) in field 2 is a direction flag, not an error, so it is
                     // deliberately left out.
-                    if ((errorData & 2) == 2)
+                    if ((errorData & (int)Bitfield2.BlockadeMotor2CurrentTooHigh) == (int)Bitfield2.BlockadeMotor2CurrentTooHigh)
                     {
                         errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C35));
                     }
                     break;
                 case 3:
-                    if ((errorData & 1) == 1)
+                    if ((errorData & (int)Bitfield3.BlockadeMotor1Mean) == (int)Bitfield3.BlockadeMotor1Mean)
                     {
                         errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C30));
                     }
 
-                    if ((errorData & 2) == 2)
+                    if ((errorData & (int)Bitfield3.BlockadeMotor2Mean) == (int)Bitfield3.BlockadeMotor2Mean)
                     {
                         errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C31));
                     }
 
-                    if ((errorData & 4) == 4)
+                    if ((errorData & (int)Bitfield3.BlockadeMotor1TooSlow) == (int)Bitfield3.BlockadeMotor1TooSlow)
                     {
                         errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C71));
                     }
 
-                    if ((errorData & 8) == 8)
+                    if ((errorData & (int)Bitfield3.BlockadeMotor2TooSlow) == (int)Bitfield3.BlockadeMotor2TooSlow)
                     {
                         errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C72));
                     }
 
                     // Bits 4 to 6 of field 3 (strain gauge blockades) produce no code here. Only
                     // bit 7 is mapped, to C27.
-                    if ((errorData & 128) == 128)
+                    if ((errorData & (int)Bitfield3.BlockadeStrainGaugeBus) == (int)Bitfield3.BlockadeStrainGaugeBus)
                     {
                         errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C27));
                     }
                     break;
                 case 4:
-                    if ((errorData & 1) == 1)
+                    if ((errorData & (int)Bitfield4.BlockadeTimeout) == (int)Bitfield4.BlockadeTimeout)
                     {
                         errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C61));
                     }
 
-                    if ((errorData & 2) == 2)
+                    if ((errorData & (int)Bitfield4.ShortCircuitMotor1) == (int)Bitfield4.ShortCircuitMotor1)
                     {
                         errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C01));
                     }
 
-                    if ((errorData & 4) == 4)
+                    if ((errorData & (int)Bitfield4.ShortCircuitMotor2) == (int)Bitfield4.ShortCircuitMotor2)
                     {
                         errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C02));
                     }
 
-                    if ((errorData & 8) == 8)
+                    if ((errorData & (int)Bitfield4.VoltageTooHigh) == (int)Bitfield4.VoltageTooHigh)
                     {
                         errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C82));
                     }
 
-                    if ((errorData & 16) == 16)
+                    if ((errorData & (int)Bitfield4.VoltageTooLow) == (int)Bitfield4.VoltageTooLow)
                     {
                         errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C81));
                     }
 
-                    if ((errorData & 32) == 32)
+                    if ((errorData & (int)Bitfield4.NoPulses) == (int)Bitfield4.NoPulses)
                     {
                         errors.Add(new StandControlC1Error(StandControlC1Error.StandControlC1ErrorCode.C15));
                     }
