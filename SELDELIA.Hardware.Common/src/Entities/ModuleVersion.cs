@@ -10,14 +10,14 @@ namespace SELDELIA.Hardware.Common.Entities
         {
             Id = bytes[3];
 
-            int s = bytes[2] - 3;
-            var myByte = Utilities.Utilities.SliceBytes(bytes, 4, s);
+            int dataLength = bytes[2] - 3;
+            var data = Utilities.Utilities.SliceBytes(bytes, 4, dataLength);
 
-            SerialNumber = new SerialNumber(Utilities.Utilities.SliceBytes(myByte, 0, 5));
+            SerialNumber = new SerialNumber(Utilities.Utilities.SliceBytes(data, 0, 5));
 
-            SoftwareVersion = new SoftwareVersion(Utilities.Utilities.SliceBytes(myByte, 5, 6));
+            SoftwareVersion = new SoftwareVersion(Utilities.Utilities.SliceBytes(data, 5, 6));
 
-            Project = System.Text.Encoding.ASCII.GetString(Utilities.Utilities.SliceBytes(myByte, 12, s - 14));
+            Project = System.Text.Encoding.ASCII.GetString(Utilities.Utilities.SliceBytes(data, 12, dataLength - 14));
         }
 
         /// <summary>
@@ -46,11 +46,11 @@ namespace SELDELIA.Hardware.Common.Entities
             Id = 10; // Idendification for HidModule (Module with ID 10 does not exist)
 
             var length = bytes[1];
-            var myByte = Utilities.Utilities.SliceBytes(bytes, 2, length);
+            var data = Utilities.Utilities.SliceBytes(bytes, 2, length);
 
-            SerialNumber = new SerialNumber(Utilities.Utilities.SliceBytes(myByte, 0, 5));
+            SerialNumber = new SerialNumber(Utilities.Utilities.SliceBytes(data, 0, 5));
 
-            SoftwareVersion = new SoftwareVersionForHidModule(Utilities.Utilities.SliceBytes(myByte, 5, 6));
+            SoftwareVersion = new SoftwareVersionForHidModule(Utilities.Utilities.SliceBytes(data, 5, 6));
 
             Project = $"{SerialNumber.Type:00}/{SerialNumber.SubType:00}";
         }
