@@ -145,7 +145,7 @@ namespace SELDELIA.Hardware.Common.Entities
 
                         for (var i = 0; i < length; ++i)
                         {
-                            Raw[address++] = (byte)mab[i];
+                            Raw[address++] = mab[i];
                         }
 
                         if (length == 0 && type == 1 && address == 0) //End Of File
