@@ -15,7 +15,7 @@ namespace SELDELIA.Hardware.Common
         {
             get
             {
-                return data2 == (byte)0xFF;
+                return data2 == 0xFF;
             }
         }
 
