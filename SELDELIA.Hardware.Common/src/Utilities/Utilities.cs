@@ -36,9 +36,7 @@ namespace SELDELIA.Hardware.Common.Utilities
 
             // Because every month is treated as 31 days, a day value above the real month length
             // makes the DateTime constructor throw ArgumentOutOfRangeException.
-            DateTime date = new DateTime(year, month, day, hour, minute, second);
-
-            return date;
+            return new DateTime(year, month, day, hour, minute, second);
         }
     }
 }
