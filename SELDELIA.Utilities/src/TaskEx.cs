@@ -16,13 +16,12 @@ namespace SELDELIA.Utilities
             {
                 while (!waitOver.IsCancellationRequested && condition()) await Task.Delay(frequency);
             });
-            object boxed = waitTask;
             // A timeout of -1 makes Task.Delay wait forever, so only the condition ends the wait.
             Task t = await Task.WhenAny(waitTask, Task.Delay(timeout));
             waitOver.Cancel();
             // A reference comparison tells whether the polling task finished before the delay; a
             // condition that threw rethrows here.
-            if (boxed == t) { await waitTask; return true; }
+            if (waitTask == t) { await waitTask; return true; }
             else if (throwException) throw new TimeoutException();
             else return false;
         }
@@ -35,10 +34,9 @@ namespace SELDELIA.Utilities
             {
                 while (!waitOver.IsCancellationRequested && !condition()) await Task.Delay(frequency);
             });
-            object boxed = waitTask;
             Task t = await Task.WhenAny(waitTask, Task.Delay(timeout));
             waitOver.Cancel();
-            if (boxed == t) { await waitTask; return true; }
+            if (waitTask == t) { await waitTask; return true; }
             else if (throwException) throw new TimeoutException();
             else return false;
         }
