@@ -13,14 +13,13 @@ namespace SELDELIA.Utilities
             string nameOfOutputProperty, bool value, int timeout = 10000)
         {
             Type type = obj.GetType();
-            object boxedObject = obj;
             try
             {
                 PropertyInfo inputProperty = type.GetProperty(nameOfInputProperty);
                 PropertyInfo outputProperty = type.GetProperty(nameOfOutputProperty);
-                bool isSet = Convert.ToBoolean((boxedObject.GetType().GetProperty(nameOfOutputProperty).GetValue(boxedObject)));
+                bool isSet = Convert.ToBoolean(outputProperty.GetValue(obj));
                 inputProperty.SetMethod.Invoke(obj, new object[] { value });
-                await TaskEx.WaitUntil(() => { return value == Convert.ToBoolean((boxedObject.GetType().GetProperty(nameOfOutputProperty).GetValue(boxedObject))); }, 25, timeout, true);
+                await TaskEx.WaitUntil(() => { return value == Convert.ToBoolean(outputProperty.GetValue(obj)); }, 25, timeout, true);
             }
             catch (Exception)
             {
