@@ -11,7 +11,6 @@ namespace SELDELIA.Utilities
             // The date part uses today's date only, so serials made on the same day differ only by
             // sequentialNumber.
             DateTime dateTime = DateTime.Today;
-            string year = dateTime.ToString("yyyy");
             // Last digit of the year, two-digit ISO week, then day of week with Sunday as 0; 2024,
             // week 5, Wednesday gives "4053".
             string time = dateTime.ToString("yyyy").Substring(3)
@@ -36,8 +35,6 @@ namespace SELDELIA.Utilities
             {
                 date = DateTime.Now;
             }
-
-            DateTime compareDate = DateTime.Now;
 
             Calendar cal = myDTFI.Calendar;
 
