@@ -182,11 +182,11 @@ namespace Live.Stand.ViewModel.ViewModels
             // of 47 gives 50, 100 gives 200, 0 gives 10, so the bar maximum is never zero.
             if (calorieMax < 100)
             {
-                MaxProgressBarValue = (int) (calorieMax / 10 + 1) * 10;
+                MaxProgressBarValue = (calorieMax / 10 + 1) * 10;
             }
             else
             {
-                MaxProgressBarValue = (int) (calorieMax / 100 + 1) * 100;
+                MaxProgressBarValue = (calorieMax / 100 + 1) * 100;
             }
         }
     }
