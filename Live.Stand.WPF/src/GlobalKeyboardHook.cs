@@ -14,7 +14,7 @@ namespace Live.Stand.WPF
         /// <summary>
         /// 13 is WH_KEYBOARD_LL; 257 and 261 are WM_KEYUP and WM_SYSKEYUP.
         /// </summary>
-        private const int WhKeyboardDll = 13;
+        private const int WhKeyboardLl = 13;
         private const int WmKeyup = 257;
         private const int WmSyskeyup = 261;
 
@@ -64,7 +64,7 @@ namespace Live.Stand.WPF
             // threads.
             var hInstance = LoadLibrary("User32");
             _callbackDelegate = HookProc;
-            hhook = SetWindowsHookEx(WhKeyboardDll, _callbackDelegate, hInstance, 0);
+            hhook = SetWindowsHookEx(WhKeyboardLl, _callbackDelegate, hInstance, 0);
             if (hhook == IntPtr.Zero)
             {
                 throw new Win32Exception();
