@@ -16,13 +16,13 @@ namespace Live.Stand.WPF
         [DllImport("User32.dll")]
         private static extern bool GetLastInputInfo(ref LastInputInfo plii);
 
-        private static LastInputInfo _lastInPutNfo;
+        private static LastInputInfo _lastInputInfo;
 
         static LastUserInput()
         {
-            _lastInPutNfo = new LastInputInfo();
+            _lastInputInfo = new LastInputInfo();
             // GetLastInputInfo needs cbSize set to the struct size before each call.
-            _lastInPutNfo.cbSize = (uint)Marshal.SizeOf(_lastInPutNfo);
+            _lastInputInfo.cbSize = (uint)Marshal.SizeOf(_lastInputInfo);
         }
 
         public static uint GetIdleTickCount()
@@ -34,11 +34,11 @@ namespace Live.Stand.WPF
 
         public static uint GetLastInputTime()
         {
-            if (!GetLastInputInfo(ref _lastInPutNfo))
+            if (!GetLastInputInfo(ref _lastInputInfo))
             {
                 throw new Win32Exception(Marshal.GetLastWin32Error());
             }
-            return _lastInPutNfo.dwTime;
+            return _lastInputInfo.dwTime;
         }
     }
 }
