@@ -145,8 +145,8 @@ namespace Live.Stand.WPF
             }
 
             // Removed first, so a repeated call keeps a single subscription.
-            hotKeyManager.GlobalHotKeyPressed -= myHotKeyManager_GlobalHotKeyPressed;
-            hotKeyManager.GlobalHotKeyPressed += myHotKeyManager_GlobalHotKeyPressed;
+            hotKeyManager.GlobalHotKeyPressed -= hotKeyManager_GlobalHotKeyPressed;
+            hotKeyManager.GlobalHotKeyPressed += hotKeyManager_GlobalHotKeyPressed;
         }
 
         public override void UnRegisterHotKeys()
@@ -488,7 +488,7 @@ namespace Live.Stand.WPF
             };
         }
 
-        private void myHotKeyManager_GlobalHotKeyPressed(object sender, GlobalHotKeyEventArgs e)
+        private void hotKeyManager_GlobalHotKeyPressed(object sender, GlobalHotKeyEventArgs e)
         {
             // While the move buttons are disabled in the view model, hotkeys are ignored as well.
             if (!MoveDeskViewModel.MoveDeskButtonsEnabled)
