@@ -82,7 +82,7 @@ namespace Live.Stand.WPF
         private GlobalHotKey moveDown = new GlobalHotKey("MoveDown", ModifierKeys.Control | ModifierKeys.Shift, Keys.Down, true);
         private GlobalHotKey moveToStandPosition = new GlobalHotKey("MoveToStandPosition", ModifierKeys.Control | ModifierKeys.Shift, Keys.PageUp, true);
         private GlobalHotKey moveToSitPosition = new GlobalHotKey("MoveToSitPosition", ModifierKeys.Control | ModifierKeys.Shift, Keys.PageDown, true);
-        private readonly GlobalKeyboardHook gkh = new GlobalKeyboardHook();
+        private readonly GlobalKeyboardHook globalKeyboardHook = new GlobalKeyboardHook();
         /// <summary>
         /// True while no timed drive is running. The first press of a hotkey starts the movement
         /// and wires the stop handlers; later presses only restart the timer.
@@ -525,7 +525,7 @@ namespace Live.Stand.WPF
                 timedTimeoutHandler = (x, y) => { StopTimedDrive(); };
                 timedDriveTimer.Elapsed += timedTimeoutHandler;
                 // Releasing any key stops the drive. The timer stops it if no key-up arrives.
-                gkh.KeyUp += StopTimedDrive;
+                globalKeyboardHook.KeyUp += StopTimedDrive;
 
                 timedDriveTimer.Interval = TimerInterval;
 
@@ -548,9 +548,9 @@ namespace Live.Stand.WPF
         {
             timedDriveTimer.Stop();
             timedDriveTimer.Elapsed -= timedTimeoutHandler;
-            gkh.KeyUp -= StopTimedDrive;
+            globalKeyboardHook.KeyUp -= StopTimedDrive;
             // The timeout of a drive to a position ends here too, so its key-up handler goes as well.
-            gkh.KeyUp -= StopTimedDriveToPosition;
+            globalKeyboardHook.KeyUp -= StopTimedDriveToPosition;
 
             _moveDeskViewModel.EndMoveCommand.Execute(null);
 
@@ -566,7 +566,7 @@ namespace Live.Stand.WPF
                 // Subscribes the position variant, so key-up ends an automatic move with
                 // AutoEndMove. The timeout handler still calls StopTimedDrive, which always sends
                 // EndMove.
-                gkh.KeyUp += StopTimedDriveToPosition;
+                globalKeyboardHook.KeyUp += StopTimedDriveToPosition;
 
                 timedDriveTimer.Interval = TimerInterval;
 
@@ -585,7 +585,7 @@ namespace Live.Stand.WPF
         {
             timedDriveTimer.Stop();
             timedDriveTimer.Elapsed -= timedTimeoutHandler;
-            gkh.KeyUp -= StopTimedDriveToPosition;
+            globalKeyboardHook.KeyUp -= StopTimedDriveToPosition;
 
             // A preset drive that is still moving automatically is ended with AutoEndMove.
             // Otherwise the plain EndMove is used.
