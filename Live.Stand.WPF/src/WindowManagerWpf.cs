@@ -245,12 +245,12 @@ namespace Live.Stand.WPF
                     // DPI. Dividing the working area by them converts device pixels into WPF
                     // units. If no composition target exists yet (the window has never been shown)
                     // they stay 1.0, as at 96 DPI.
-                    var p = PresentationSource.FromVisual(mainWindow ?? throw new InvalidOperationException());
+                    var presentationSource = PresentationSource.FromVisual(mainWindow ?? throw new InvalidOperationException());
                     double dpiXDevice = 1.0, dpiYDevice = 1.0;
-                    if (p?.CompositionTarget != null)
+                    if (presentationSource?.CompositionTarget != null)
                     {
-                        dpiXDevice = p.CompositionTarget.TransformToDevice.M11;
-                        dpiYDevice = p.CompositionTarget.TransformToDevice.M22;
+                        dpiXDevice = presentationSource.CompositionTarget.TransformToDevice.M11;
+                        dpiYDevice = presentationSource.CompositionTarget.TransformToDevice.M22;
                     }
 
                     Screen screen = Screen.FromHandle(new System.Windows.Interop.WindowInteropHelper(mainWindow).Handle);
