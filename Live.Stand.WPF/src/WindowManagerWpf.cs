@@ -522,7 +522,7 @@ namespace Live.Stand.WPF
             {
                 // The handler is kept in a field so the stop method can unsubscribe the same
                 // delegate instance. An inline lambda could not be removed.
-                timedTimeoutHandler = (x, y) => { StopTimedDrive(); };
+                timedTimeoutHandler = (sender, e) => { StopTimedDrive(); };
                 timedDriveTimer.Elapsed += timedTimeoutHandler;
                 // Releasing any key stops the drive. The timer stops it if no key-up arrives.
                 globalKeyboardHook.KeyUp += StopTimedDrive;
@@ -561,7 +561,7 @@ namespace Live.Stand.WPF
         {
             if (firstDrive)
             {
-                timedTimeoutHandler = (x, y) => { StopTimedDrive(); };
+                timedTimeoutHandler = (sender, e) => { StopTimedDrive(); };
                 timedDriveTimer.Elapsed += timedTimeoutHandler;
                 // Subscribes the position variant, so key-up ends an automatic move with
                 // AutoEndMove. The timeout handler still calls StopTimedDrive, which always sends
