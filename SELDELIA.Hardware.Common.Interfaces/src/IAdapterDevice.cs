@@ -150,9 +150,9 @@ namespace SELDELIA.Hardware.Common.Interfaces
         /// </summary>
         Task<bool> ResetControlBox(int timeout = 4000, int delay = 100);
 
-        Task<IModuleVersion> GetModuleVersionForHidModule(int trails = 5, int delay = 200);
+        Task<IModuleVersion> GetModuleVersionForHidModule(int trials = 5, int delay = 200);
 
-        Task<IModuleVersion> GetModuleVersion(int id, int trails = 5, int delay = 200);
+        Task<IModuleVersion> GetModuleVersion(int id, int trials = 5, int delay = 200);
 
         Task<bool> SetLowLevelBootLoader(byte moduleId, int timeout = 4000);
 
@@ -269,11 +269,11 @@ namespace SELDELIA.Hardware.Common.Interfaces
 
         int? Pitch { get; set; }
 
-        Task<bool> EnterBootLoader(byte id, int trails = 3, int timeout = 1500);
+        Task<bool> EnterBootLoader(byte id, int trials = 3, int timeout = 1500);
 
-        Task<bool> ReleaseBootLoader(int trails = 2, int timeout = 300);
+        Task<bool> ReleaseBootLoader(int trials = 2, int timeout = 300);
 
-        Task<IBootLoaderInfo> GetBootLoaderInfo(int trails = 2, int timeout = 200);
+        Task<IBootLoaderInfo> GetBootLoaderInfo(int trials = 2, int timeout = 200);
 
         /// <summary>
         /// Uploads the image in blocks of bytesPerBlock bytes, then waits waitTimeAfterUpload
@@ -315,9 +315,9 @@ namespace SELDELIA.Hardware.Common.Interfaces
         Task<int[]> WriteDisplayParameters(int displayParameter1, int displayParameter2, int timeout = 40000);
 
         /// <summary>
-        /// Returns an int result for the written memory slot num.
+        /// Returns an int result for the written memory slot memoryNumber.
         /// </summary>
-        Task<int> WriteMemoryPosition(int position, int num, int timeout = 5000);
+        Task<int> WriteMemoryPosition(int position, int memoryNumber, int timeout = 5000);
 
         Task<ushort[]> ReadMemoryPositions(int timeout = 5000);
 

@@ -524,10 +524,10 @@ namespace SELDELIA.Hardware.Communication.HID
             return false;
         }
 
-        public async Task<IModuleVersion> GetModuleVersionForHidModule(int trails = 5, int delay = 200)
+        public async Task<IModuleVersion> GetModuleVersionForHidModule(int trials = 5, int delay = 200)
         {
             Logger?.ForContext(GetType()).Information("GetModuleVersionForHidModule");
-            var answer = await Request(new byte[] { VersionReport, 0 }, r => r[0] == VersionReport, trails, delay);
+            var answer = await Request(new byte[] { VersionReport, 0 }, r => r[0] == VersionReport, trials, delay);
             if (answer == null) return null;
             ModuleDataPart2 = answer;
             var version = new ModuleVersionForHidModule(answer);
@@ -535,13 +535,13 @@ namespace SELDELIA.Hardware.Communication.HID
             return version;
         }
 
-        public async Task<IModuleVersion> GetModuleVersion(int id, int trails = 5, int delay = 200)
+        public async Task<IModuleVersion> GetModuleVersion(int id, int trials = 5, int delay = 200)
         {
             Logger?.ForContext(GetType()).Information("GetModuleVersion {Id}", id);
             IsEnumerating = true;
             try
             {
-                var answer = await BusRequest(CBConfigModeCommand.GetModuleVersion, id, new byte[0], trails, delay);
+                var answer = await BusRequest(CBConfigModeCommand.GetModuleVersion, id, new byte[0], trials, delay);
                 if (!IsData(answer)) return null;
                 ModuleDataPart1 = answer;
                 var version = new ModuleVersion(answer);
@@ -953,10 +953,10 @@ namespace SELDELIA.Hardware.Communication.HID
             set => SetProperty(ref _pitch, value);
         }
 
-        public async Task<bool> EnterBootLoader(byte id, int trails = 3, int timeout = 1500)
+        public async Task<bool> EnterBootLoader(byte id, int trials = 3, int timeout = 1500)
         {
             Logger?.ForContext(GetType()).Information("EnterBootLoader {Id}", id);
-            if (!await Acknowledged(CBConfigModeCommand.EnterBootLoader, id, new byte[0], trails, timeout)) return false;
+            if (!await Acknowledged(CBConfigModeCommand.EnterBootLoader, id, new byte[0], trials, timeout)) return false;
             InBootLoaderModuleId = id;
             BootLoaderIsAlive = true;
             BootLoaderMode = ADBootloaderMode.BootLoader;
@@ -969,10 +969,10 @@ namespace SELDELIA.Hardware.Communication.HID
         /// <summary>
         /// Ends the boot loader session; the module runs its firmware again.
         /// </summary>
-        public async Task<bool> ReleaseBootLoader(int trails = 2, int timeout = 300)
+        public async Task<bool> ReleaseBootLoader(int trials = 2, int timeout = 300)
         {
             Logger?.ForContext(GetType()).Information("ReleaseBootLoader");
-            if (!await Acknowledged(CBConfigModeCommand.ReleaseBootLoader, BootLoaderModule, new byte[0], trails, timeout)) return false;
+            if (!await Acknowledged(CBConfigModeCommand.ReleaseBootLoader, BootLoaderModule, new byte[0], trials, timeout)) return false;
             BootLoaderIsAlive = false;
             FirmwareRunning = true;
             InBootLoaderModuleId = null;
@@ -981,11 +981,11 @@ namespace SELDELIA.Hardware.Communication.HID
             return true;
         }
 
-        public async Task<IBootLoaderInfo> GetBootLoaderInfo(int trails = 2, int timeout = 200)
+        public async Task<IBootLoaderInfo> GetBootLoaderInfo(int trials = 2, int timeout = 200)
         {
             Logger?.ForContext(GetType()).Information("GetBootLoaderInfo");
             int module = BootLoaderModule;
-            var answer = await BusRequest(CBConfigModeCommand.GetBootLoaderInfo, module, new byte[0], trails, timeout);
+            var answer = await BusRequest(CBConfigModeCommand.GetBootLoaderInfo, module, new byte[0], trials, timeout);
             if (!IsData(answer))
             {
                 BootLoaderIsAlive = false;
@@ -1130,19 +1130,19 @@ namespace SELDELIA.Hardware.Communication.HID
         }
 
         /// <summary>
-        /// Gives the position the box stored in slot num, or -1 when it did not store it.
+        /// Gives the position the box stored in slot memoryNumber, or -1 when it did not store it.
         /// </summary>
-        public async Task<int> WriteMemoryPosition(int position, int num, int timeout = 5000)
+        public async Task<int> WriteMemoryPosition(int position, int memoryNumber, int timeout = 5000)
         {
-            Logger?.ForContext(GetType()).Information("WriteMemoryPosition {Num}", num);
-            var data = new[] { (byte)num }.Concat(Words(position)).ToArray();
-            var answer = await BusRequest(CBConfigModeCommand.WriteMemoryPosition, DefaultModule, data, 1, timeout, r => r[4] == num);
+            Logger?.ForContext(GetType()).Information("WriteMemoryPosition {MemoryNumber}", memoryNumber);
+            var data = new[] { (byte)memoryNumber }.Concat(Words(position)).ToArray();
+            var answer = await BusRequest(CBConfigModeCommand.WriteMemoryPosition, DefaultModule, data, 1, timeout, r => r[4] == memoryNumber);
             if (!IsData(answer)) return -1;
             var stored = answer[5] | (answer[6] << 8);
-            if (MemoryPositions != null && num < MemoryPositions.Length)
+            if (MemoryPositions != null && memoryNumber < MemoryPositions.Length)
             {
                 var positions = (ushort[])MemoryPositions.Clone();
-                positions[num] = (ushort)stored;
+                positions[memoryNumber] = (ushort)stored;
                 MemoryPositions = positions;
             }
             return stored;
