@@ -707,7 +707,6 @@ Public Class VirtualHandset
     End Function
 
     Public Function GetPortOfFirstFoundControlUnit() As String
-        Dim verVersion As New Version
         ' Returns Nothing while connected, so a scan never closes the port in use. Otherwise any
         ' open port is closed before scanning.
         If IsConnected() Then
@@ -2223,7 +2222,6 @@ Public Class VirtualHandset
         If (CInt(MemoNumber) < 0) Or (MemoNumber >= MAX_MEMO_POSITIONS) Then
             Return -20
         End If
-        Dim honAktiv As Boolean
         Dim dsplyDisplay As New HandsetDisplay()
         Dim ThreadCmd As New ThreadInterface() With {.ThreadCommand = ThreadCommand.ManualMoveMemo, .MemoNumber = MemoNumber}
         SyncLock ThreadCommandLock
@@ -2238,7 +2236,6 @@ Public Class VirtualHandset
             ' Set display
             If ProtocolType = VirtualHandsetProtocol.LDHandsetProtocolOverXCP Then
                 dsplyDisplay = New HandsetDisplay()
-                honAktiv = False
                 If DisplayDigits = HandsetDigits._3Digits Then
                     dsplyDisplay.DisplayText = "S " + CStr(CInt(MemoNumber + 1))
                 ElseIf DisplayDigits = HandsetDigits._4Digits Then
@@ -2315,7 +2312,6 @@ Public Class VirtualHandset
     Public Function SendSKey() As Integer
         Dim ThreadCmd As New ThreadInterface()
         Dim displayContent As New HandsetDisplay()
-        Dim bIsAwake As Boolean = False
         Dim tsDiff As TimeSpan = Now() - dtLastSKey
 
         ' Calls within 750 ms of the last accepted one return 0 without queuing anything.
@@ -2859,12 +2855,10 @@ Public Class VirtualHandset
         Dim SetLowDisplayUpDate As Boolean = False
         Dim SetHighDisplayUpDate As Boolean = False
         Dim SetLowStateUpdate As Boolean = False
-        Dim SetHighStateUpdate As Boolean = False
         Dim iReturnValue As Integer
         Dim dtOldTimeValue As Date
         Dim dtStartTime As Date
         dtStartTime = Now()
-        SetHighStateUpdate = False
         SetLowDisplayUpDate = False
         SetHighDisplayUpDate = False
         SetLowStateUpdate = False
