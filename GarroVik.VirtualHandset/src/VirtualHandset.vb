@@ -1962,8 +1962,7 @@ Public Class VirtualHandset
                                                     ' is requested once.
                                                     If (Now - dtForceUpdateTime).TotalMilliseconds < 500 AndAlso Not bLDPDisplayUpdateRequested Then
                                                         bLDPDisplayUpdateRequested = True
-                                                        Dim ireturn As Integer
-                                                        ireturn = LDPProtocolSender.SendForceDisplayUpdate()
+                                                        LDPProtocolSender.SendForceDisplayUpdate()
                                                     End If
 
                                                     ' After 1500 ms, the check passes if the LDP side
@@ -2818,7 +2817,6 @@ Public Class VirtualHandset
     Private Function UpdateOnlyBlinkingState() As Boolean
         Dim readBuffer(10) As Byte
         Dim currentState As SystemState
-        Dim bReturnValue As Boolean
 
         ' Read the current system state
         If ControlBox.Read(IControlBox.EnumDataLocation.Configuration_Data, readBuffer, 48, 1) < 0 Then
@@ -2831,7 +2829,7 @@ Public Class VirtualHandset
         If currentState = SystemState.MSCST_RSTCAL Then
             Return True
         Else
-            Return bReturnValue
+            Return False
         End If
     End Function
 
