@@ -2236,9 +2236,9 @@ Public Class VirtualHandset
             If ProtocolType = VirtualHandsetProtocol.LDHandsetProtocolOverXCP Then
                 dsplyDisplay = New HandsetDisplay()
                 If DisplayDigits = HandsetDigits._3Digits Then
-                    dsplyDisplay.DisplayText = "S " + CStr(CInt(MemoNumber + 1))
+                    dsplyDisplay.DisplayText = "S " + CStr(MemoNumber + 1)
                 ElseIf DisplayDigits = HandsetDigits._4Digits Then
-                    dsplyDisplay.DisplayText = "S  " + CStr(CInt(MemoNumber + 1))
+                    dsplyDisplay.DisplayText = "S  " + CStr(MemoNumber + 1)
                 Else
                     dsplyDisplay.DisplayText = ""
                 End If
