@@ -1075,7 +1075,7 @@ Public Class VirtualHandset
                     If Comm.ControlBox.Read(IControlBox.EnumDataLocation.Configuration_Data,
                                             readBuffer,
                                             99 + index,
-                                            6 * 2) < 0 Then
+                                            MAX_MEMO_POSITIONS * 2) < 0 Then
                         Throw New Exception("Return -30")
                     End If
 
@@ -1123,7 +1123,7 @@ Public Class VirtualHandset
                 'Get Safety Stop Function
                 ReDim SControlUnitSettings.ContainerAndShelfStopFunctionAvailable(MAX_MF_MOTOR_GROUPS - 1)
                 ReDim SControlUnitSettings.ContainerAndShelfStop(SControlUnitSettings.ContainerAndShelfStopFunctionAvailable.Length - 1)
-                If Comm.ControlBox.Read(IControlBox.EnumDataLocation.Configuration_Data, readBuffer, 98, 5 * 5) < 0 Then
+                If Comm.ControlBox.Read(IControlBox.EnumDataLocation.Configuration_Data, readBuffer, 98, 5 * MAX_MF_MOTOR_GROUPS) < 0 Then
                     Throw New Exception("Return -30")
                 End If
 
@@ -1329,7 +1329,7 @@ Public Class VirtualHandset
             End If
 
             For x = 0 To MemoryPositions.Length - 1
-                If MemoryPositions(x).Length <> 6 Then
+                If MemoryPositions(x).Length <> MAX_MEMO_POSITIONS Then
                     Return -40
                 End If
             Next x
