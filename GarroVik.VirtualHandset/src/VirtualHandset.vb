@@ -1173,7 +1173,7 @@ Public Class VirtualHandset
                                         2) < 0 Then Throw New Exception("Return -30")
 
                 ' 65535 means no current error and becomes -1, which is Faults.NONE.
-                SControlUnitSettings.CurrentErrorCode = IIf(BitConverter.ToUInt16(readBuffer, 0) <> 65535, BitConverter.ToUInt16(readBuffer, 0), -1)
+                SControlUnitSettings.CurrentErrorCode = IIf(BitConverter.ToUInt16(readBuffer, 0) <> 65535, BitConverter.ToUInt16(readBuffer, 0), Faults.NONE)
                 SControlUnitSettings.CurrentDisplayedError = CalculateDisplayedErrorForHandsetDisplay(SControlUnitSettings.CurrentErrorCode)
 
                 'Read OEM Data
@@ -1545,7 +1545,7 @@ Public Class VirtualHandset
                                         107,
                                         2) < 0 Then Throw New Exception("Return -30")
                 ' 65535 means no error and becomes Faults.NONE, which displays as an empty string.
-                iErrorCode = IIf(BitConverter.ToUInt16(readBuffer, 0) <> 65535, BitConverter.ToUInt16(readBuffer, 0), -1)
+                iErrorCode = IIf(BitConverter.ToUInt16(readBuffer, 0) <> 65535, BitConverter.ToUInt16(readBuffer, 0), Faults.NONE)
 
                 DisplayedError = CalculateDisplayedErrorForHandsetDisplay(iErrorCode)
 
@@ -3073,7 +3073,7 @@ Public Class VirtualHandset
                     currentError = Faults.NONE
                     Return False
                 Else
-                    currentError = IIf(BitConverter.ToUInt16(readBuffer, 0) <> 65535, BitConverter.ToUInt16(readBuffer, 0), -1)
+                    currentError = IIf(BitConverter.ToUInt16(readBuffer, 0) <> 65535, BitConverter.ToUInt16(readBuffer, 0), Faults.NONE)
                     lastError = currentError
                 End If
 
