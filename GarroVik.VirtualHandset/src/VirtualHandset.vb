@@ -1132,12 +1132,12 @@ Public Class VirtualHandset
                     ' byte. Bit 0 means available, bit 1 container stop on, bit 2 shelf stop on.
                     SControlUnitSettings.ContainerAndShelfStop(i).ContainerStopPosition = BitConverter.ToInt16(readBuffer, (i * 5))
                     SControlUnitSettings.ContainerAndShelfStop(i).ShelfStopPosition = BitConverter.ToInt16(readBuffer, (i * 5) + 2)
-                    ' bInvalidPos is False only when both stop positions are -1, and then all
+                    ' bValidPos is False only when both stop positions are -1, and then all
                     ' three flags are reported False.
-                    Dim bInvalidPos As Boolean = IIf((SControlUnitSettings.ContainerAndShelfStop(i).ContainerStopPosition = -1) And (SControlUnitSettings.ContainerAndShelfStop(i).ShelfStopPosition = -1), False, True)
-                    SControlUnitSettings.ContainerAndShelfStopFunctionAvailable(i) = IIf(bInvalidPos And (readBuffer(i * 5 + 4) And &H1) = 1, True, False)
-                    SControlUnitSettings.ContainerAndShelfStop(i).ContainerStopActive = IIf(bInvalidPos And (readBuffer(i * 5 + 4) And &H2) = 2, True, False)
-                    SControlUnitSettings.ContainerAndShelfStop(i).ShelfStopActive = IIf(bInvalidPos And (readBuffer(i * 5 + 4) And &H4) = 4, True, False)
+                    Dim bValidPos As Boolean = IIf((SControlUnitSettings.ContainerAndShelfStop(i).ContainerStopPosition = -1) And (SControlUnitSettings.ContainerAndShelfStop(i).ShelfStopPosition = -1), False, True)
+                    SControlUnitSettings.ContainerAndShelfStopFunctionAvailable(i) = IIf(bValidPos And (readBuffer(i * 5 + 4) And &H1) = 1, True, False)
+                    SControlUnitSettings.ContainerAndShelfStop(i).ContainerStopActive = IIf(bValidPos And (readBuffer(i * 5 + 4) And &H2) = 2, True, False)
+                    SControlUnitSettings.ContainerAndShelfStop(i).ShelfStopActive = IIf(bValidPos And (readBuffer(i * 5 + 4) And &H4) = 4, True, False)
                 Next
 
                 'Get the motor group assignment in the control box
