@@ -1624,7 +1624,7 @@ Public Class VirtualHandset
             Dim bWaitForSynchronization As Boolean = False
 
             Dim ThreadCmd As New ThreadInterface()
-            Dim ThreadTempDisplaySettings As New ThreadInterface() With {.ThreadCommand = ThreadCommand.None}
+            Dim HeldThreadCmd As New ThreadInterface() With {.ThreadCommand = ThreadCommand.None}
             Dim bCmdAvailable As Boolean = False
             Dim bConnected As Boolean = False
             Dim ActiveMotorGroup As MotorGroup = MotorGroup.MotorGroup1
@@ -1700,25 +1700,25 @@ Public Class VirtualHandset
                                 Select Case ThreadCmd.ThreadCommand
                                     Case ThreadCommand.ManualMoveUp, ThreadCommand.ManualMoveDown, ThreadCommand.ManualMoveMemo, ThreadCommand.ManualMoveToPosition
                                         bModeChange = True
-                                        ' Manual moves are kept in ThreadTempDisplaySettings and
+                                        ' Manual moves are kept in HeldThreadCmd and
                                         ' resent every cycle below until ManualMoveEnd or
                                         ' StopMovement clears it.
-                                        ThreadTempDisplaySettings = ThreadCmd
+                                        HeldThreadCmd = ThreadCmd
                                         ActiveMotorGroup = ThreadCmd.MotorGroup
                                     Case ThreadCommand.SKeyLong
                                         bModeChange = True
-                                        ThreadTempDisplaySettings = New ThreadInterface() With {.ThreadCommand = ThreadCommand.None}
-                                        ThreadTempDisplaySettings = ThreadCmd
+                                        HeldThreadCmd = New ThreadInterface() With {.ThreadCommand = ThreadCommand.None}
+                                        HeldThreadCmd = ThreadCmd
                                     Case ThreadCommand.SKey
 
                                         bModeChange = True
-                                        ThreadTempDisplaySettings = ThreadCmd
+                                        HeldThreadCmd = ThreadCmd
                                     Case ThreadCommand.ManualMoveEnd
                                         bModeChange = True
-                                        ThreadTempDisplaySettings = New ThreadInterface() With {.ThreadCommand = ThreadCommand.None}
+                                        HeldThreadCmd = New ThreadInterface() With {.ThreadCommand = ThreadCommand.None}
                                     Case ThreadCommand.StopMovement
                                         bModeChange = True
-                                        ThreadTempDisplaySettings = New ThreadInterface() With {.ThreadCommand = ThreadCommand.None}
+                                        HeldThreadCmd = New ThreadInterface() With {.ThreadCommand = ThreadCommand.None}
                                         ' A stop always drops the held manual command. A pending
                                         ' auto move is acted on only within 800 ms of its command,
                                         ' or once the display has not changed for longer than the
@@ -1766,24 +1766,24 @@ Public Class VirtualHandset
 
                             bIgnoreDisplayUpdateForSKeyLong = False
                             ' The held manual command is resent every cycle while it is set.
-                            If Not ThreadTempDisplaySettings.ThreadCommand = ThreadCommand.None Then
+                            If Not HeldThreadCmd.ThreadCommand = ThreadCommand.None Then
                                 AutoDisconnectTime = Now.AddMilliseconds(AutoDisconnectTimeout)
-                                Select Case ThreadTempDisplaySettings.ThreadCommand
+                                Select Case HeldThreadCmd.ThreadCommand
                                     Case ThreadCommand.ManualMoveDown
                                         bModeChange = True
-                                        LDPProtocolSender.SendMoveDownCmd(ThreadTempDisplaySettings.MotorGroup)
-                                        ActiveMotorGroup = ThreadTempDisplaySettings.MotorGroup
+                                        LDPProtocolSender.SendMoveDownCmd(HeldThreadCmd.MotorGroup)
+                                        ActiveMotorGroup = HeldThreadCmd.MotorGroup
                                     Case ThreadCommand.ManualMoveUp
                                         bModeChange = True
-                                        LDPProtocolSender.SendMoveUpCmd(ThreadTempDisplaySettings.MotorGroup)
-                                        ActiveMotorGroup = ThreadTempDisplaySettings.MotorGroup
+                                        LDPProtocolSender.SendMoveUpCmd(HeldThreadCmd.MotorGroup)
+                                        ActiveMotorGroup = HeldThreadCmd.MotorGroup
                                     Case ThreadCommand.ManualMoveMemo
                                         bModeChange = True
-                                        LDPProtocolSender.SendMoveToMemoPos(ThreadTempDisplaySettings.MemoNumber)
+                                        LDPProtocolSender.SendMoveToMemoPos(HeldThreadCmd.MemoNumber)
                                     Case ThreadCommand.ManualMoveToPosition
                                         bModeChange = True
-                                        LDPProtocolSender.SendMoveToPosition(ThreadTempDisplaySettings.DesiredPosition, ThreadTempDisplaySettings.MotorGroup)
-                                        ActiveMotorGroup = ThreadTempDisplaySettings.MotorGroup
+                                        LDPProtocolSender.SendMoveToPosition(HeldThreadCmd.DesiredPosition, HeldThreadCmd.MotorGroup)
+                                        ActiveMotorGroup = HeldThreadCmd.MotorGroup
                                     Case ThreadCommand.SKey
                                         bModeChange = True
                                         LDPProtocolSender.SendSKey()
@@ -1793,7 +1793,7 @@ Public Class VirtualHandset
                                         bIgnoreDisplayUpdateForSKeyLong = True
                                     Case Else
                                         ' Only the command kinds stored into
-                                        ' ThreadTempDisplaySettings above can reach this Select. A
+                                        ' HeldThreadCmd above can reach this Select. A
                                         ' new kind stored there without a matching case throws,
                                         ' which ends the loop and restarts the thread.
                                         Throw New Exception("Unknown manual move-command! Check source!")
@@ -1857,7 +1857,7 @@ Public Class VirtualHandset
                                         ' The display is treated as moving only while a command is
                                         ' held or was just queued. SKey save mode counts as not
                                         ' moving.
-                                        If (ThreadTempDisplaySettings.ThreadCommand = ThreadCommand.None AndAlso ((ThreadCmd.ThreadCommand = ThreadCommand.None) Or (ThreadCmd.ThreadCommand = ThreadCommand.StopMovement) Or (ThreadCmd.ThreadCommand = ThreadCommand.ManualMoveEnd))) Or (bDoSKeySave = True) Then
+                                        If (HeldThreadCmd.ThreadCommand = ThreadCommand.None AndAlso ((ThreadCmd.ThreadCommand = ThreadCommand.None) Or (ThreadCmd.ThreadCommand = ThreadCommand.StopMovement) Or (ThreadCmd.ThreadCommand = ThreadCommand.ManualMoveEnd))) Or (bDoSKeySave = True) Then
                                             bUpdateDisplay = False
                                             dtOldRunTime = Now()
                                         Else
@@ -1914,7 +1914,7 @@ Public Class VirtualHandset
                                             RaiseEvent OnConnectionLost()
                                         End If
                                     End If
-                                    If ThreadTempDisplaySettings.ThreadCommand = ThreadCommand.None AndAlso ((ThreadCmd.ThreadCommand = ThreadCommand.None) Or (ThreadCmd.ThreadCommand = ThreadCommand.StopMovement) Or (ThreadCmd.ThreadCommand = ThreadCommand.ManualMoveEnd)) Then
+                                    If HeldThreadCmd.ThreadCommand = ThreadCommand.None AndAlso ((ThreadCmd.ThreadCommand = ThreadCommand.None) Or (ThreadCmd.ThreadCommand = ThreadCommand.StopMovement) Or (ThreadCmd.ThreadCommand = ThreadCommand.ManualMoveEnd)) Then
                                         If bPerformanceImprovment = True Then bPerformanceImprovment = False
                                     Else
                                         tsTmpTimeSpan = Date.Now - dtOldRunTime
@@ -1932,7 +1932,7 @@ Public Class VirtualHandset
                                     dtOldRunTime = Now()
                                 ElseIf ProtocolType = VirtualHandsetProtocol.LDPVirtualHandset Then
                                     ' Setting bUpdateDisplay
-                                    If ThreadTempDisplaySettings.ThreadCommand = ThreadCommand.None AndAlso ((ThreadCmd.ThreadCommand = ThreadCommand.None) Or (ThreadCmd.ThreadCommand = ThreadCommand.StopMovement) Or (ThreadCmd.ThreadCommand = ThreadCommand.ManualMoveEnd)) Then
+                                    If HeldThreadCmd.ThreadCommand = ThreadCommand.None AndAlso ((ThreadCmd.ThreadCommand = ThreadCommand.None) Or (ThreadCmd.ThreadCommand = ThreadCommand.StopMovement) Or (ThreadCmd.ThreadCommand = ThreadCommand.ManualMoveEnd)) Then
                                         ' With no held command, LDP display tracking stops.
                                         bUpdateDisplay = False
                                         bForceLDPDisplayUpdate = False
