@@ -1618,7 +1618,7 @@ Public Class VirtualHandset
     '''<Summary>Main function for the Background thread</Summary>
     Private Sub BackgroundThreadFunc()
         ' NOTE! All exception should be caught before entering finally | otherwise it's hard to debug
-        Dim scanThread As Boolean = False
+        Dim restartThread As Boolean = False
 
         Try
             Dim bWaitForSynchronization As Boolean = False
@@ -2075,14 +2075,14 @@ Public Class VirtualHandset
         Catch ex As Exception
             ' An unexpected exception ends this thread and Finally starts a fresh one. An abort
             ' does not restart it.
-            scanThread = True
+            restartThread = True
         Finally
             SyncLock ThreadStopLock
                 ThreadStopping = False
                 ThreadStopped = True
             End SyncLock
 
-            If scanThread Then
+            If restartThread Then
                 ' The thread stopped because of an unexpected error
                 BackgroundThreadStart()
             End If
