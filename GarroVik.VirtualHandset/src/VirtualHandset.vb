@@ -2845,7 +2845,7 @@ Public Class VirtualHandset
         Static TotalCounter As Integer = 0
         Static lastSystemState As SystemState = SystemState.MSCST_NORMOP
         Static lastError As Faults = Faults.NONE
-        Static lastSKeyCalculationTime As Integer = 0 'msec
+        Static maxCycleTime As Integer = 0 'msec
         Static tsState As TimeSpan
         Static tsTime As TimeSpan
         Static tsDisplay As TimeSpan
@@ -2932,9 +2932,9 @@ Public Class VirtualHandset
             End If
 
 
-            ' lastSKeyCalculationTime holds the longest cycle seen during this move. In FULL mode
+            ' maxCycleTime holds the longest cycle seen during this move. In FULL mode
             ' an over-budget cycle skips the display so the move command keeps its cadence.
-            If (iCommandTime + lastSKeyCalculationTime > MAX_TIME_COMMAND_AND_DISPLAYUPDATE) Then
+            If (iCommandTime + maxCycleTime > MAX_TIME_COMMAND_AND_DISPLAYUPDATE) Then
                 If PerfImprovement = PerformanceImprovement.FULL Then
                     If bIsMoving Then
                         bStopDisplayUpdate = True
@@ -3046,7 +3046,7 @@ Public Class VirtualHandset
                     ' A mode switch ends the cycle before error and state are read. isAlive is
                     ' still True, so the caller does not count the cycle as a missed reply.
                     If bPerfChanged Then
-                        lastSKeyCalculationTime = 0
+                        maxCycleTime = 0
                         isAlive = True
                         Return True
                     End If
@@ -3140,10 +3140,10 @@ Public Class VirtualHandset
             ' Short cycles and idle cycles reset the running maximum, so one slow cycle does not
             ' keep the display throttled after the move ends.
             If tsTimeSpan.TotalMilliseconds < 10 Or Not bIsMoving Then
-                lastSKeyCalculationTime = 0
+                maxCycleTime = 0
             Else
-                If lastSKeyCalculationTime < CInt(tsTimeSpan.TotalMilliseconds) Then
-                    lastSKeyCalculationTime = CInt(tsTimeSpan.TotalMilliseconds)
+                If maxCycleTime < CInt(tsTimeSpan.TotalMilliseconds) Then
+                    maxCycleTime = CInt(tsTimeSpan.TotalMilliseconds)
                 End If
             End If
 
