@@ -2906,9 +2906,9 @@ Public Class VirtualHandset
         If UsedVirtualHandset = VirtualHandsetProtocol.LDHandsetProtocolOverXCP Then
 
             ' Store the display values, if we got a reply from the Control Box
-            Static iCurrentMoveSpeed(MAX_MF_MOTOR_GROUPS - 1) As Integer
+            Static iCurrentPositions(MAX_MF_MOTOR_GROUPS - 1) As Integer
 
-            Dim bCurrentMoveSpeedEnable As Boolean = False
+            Dim bPositionChanged As Boolean = False
             Dim SetupValue As Integer
             Dim movingMotorGroup As MotorGroup
 
@@ -2996,7 +2996,7 @@ Public Class VirtualHandset
             End Select
 
             Dim readBuffer(20) As Byte
-            Dim TempSpeed(MAX_MF_MOTOR_GROUPS - 1) As Integer
+            Dim TempPositions(MAX_MF_MOTOR_GROUPS - 1) As Integer
 
             ' Get position
             If SetLowDisplayUpDate Then
@@ -3007,20 +3007,20 @@ Public Class VirtualHandset
                     Return False
                 End If
 
-                For i As Integer = 0 To TempSpeed.Length - 1
-                    TempSpeed(i) = BitConverter.ToInt16(readBuffer, i * 2)
-                    ' Only the first differing group is taken. bCurrentMoveSpeedEnable then forces
+                For i As Integer = 0 To TempPositions.Length - 1
+                    TempPositions(i) = BitConverter.ToInt16(readBuffer, i * 2)
+                    ' Only the first differing group is taken. bPositionChanged then forces
                     ' the display push below, even if the text did not change.
-                    If (iCurrentMoveSpeed(i) <> TempSpeed(i)) And Not bCurrentMoveSpeedEnable Then
+                    If (iCurrentPositions(i) <> TempPositions(i)) And Not bPositionChanged Then
                         movingMotorGroup = i
-                        bCurrentMoveSpeedEnable = True
+                        bPositionChanged = True
                     End If
-                    If Not bCurrentMoveSpeedEnable Then
+                    If Not bPositionChanged Then
                         movingMotorGroup = MotorGroup
                     End If
                 Next i
 
-                iCurrentMoveSpeed = TempSpeed
+                iCurrentPositions = TempPositions
 
                 Dim iReadTime As Integer = CInt((Now() - dtStartTime).TotalMilliseconds)
                 If bIsMoving Then
@@ -3100,7 +3100,7 @@ Public Class VirtualHandset
             Dim bUpdateHD As Boolean = False
             ' Calculate handset display
             If PerfImprovement = PerformanceImprovement.FULL Then
-                HandsetDisplay = CalculateHandsetDisplay(DisplaySettings, MotorGroup, lastSystemState, lastError, iCurrentMoveSpeed(MotorGroup), bUpdateHD)
+                HandsetDisplay = CalculateHandsetDisplay(DisplaySettings, MotorGroup, lastSystemState, lastError, iCurrentPositions(MotorGroup), bUpdateHD)
             Else
                 If (PerfImprovement = PerformanceImprovement.HALF) Then
                     If (SetHighDisplayUpDate = True) Then
@@ -3110,15 +3110,15 @@ Public Class VirtualHandset
                     End If
                 End If
 
-                ' In NONE and HALF the position is read every cycle, so TempSpeed holds fresh
+                ' In NONE and HALF the position is read every cycle, so TempPositions holds fresh
                 ' values here.
-                HandsetDisplay = CalculateHandsetDisplay(DisplaySettings, MotorGroup, currentSystemState, currentError, TempSpeed(MotorGroup), bUpdateHD)
+                HandsetDisplay = CalculateHandsetDisplay(DisplaySettings, MotorGroup, currentSystemState, currentError, TempPositions(MotorGroup), bUpdateHD)
             End If
 
 
             Dim bMustUpdateDisplay As Boolean = False
             ' Does the last reply contain a current position
-            If Not bUpdateHD OrElse bCurrentMoveSpeedEnable OrElse Not bIsAwake OrElse bForceFirstDisplayUpdate Then
+            If Not bUpdateHD OrElse bPositionChanged OrElse Not bIsAwake OrElse bForceFirstDisplayUpdate Then
                 ' Check if the display text is changed
                 If (HandsetDisplay.DisplayText <> currentHandsetDisplay.DisplayText) Or (HandsetDisplay.IsBlinking <> currentHandsetDisplay.IsBlinking) Then
                     bMustUpdateDisplay = True
