@@ -2847,7 +2847,7 @@ Public Class VirtualHandset
         Static lastError As Faults = Faults.NONE
         Static maxCycleTime As Integer = 0 'msec
         Static tsState As TimeSpan
-        Static tsTime As TimeSpan
+        Static tsError As TimeSpan
         Static tsDisplay As TimeSpan
 
         Dim SetLowDisplayUpDate As Boolean = False
@@ -2920,7 +2920,7 @@ Public Class VirtualHandset
                 If bFirstMove = False Then
                     bFirstMove = True
                     'Anfangsmittelung, welche nur beim ersten Mal gebraucht wird
-                    SetupValue = ((tsDisplay.TotalMilliseconds + tsTime.TotalMilliseconds + tsState.TotalMilliseconds) / 3)
+                    SetupValue = ((tsDisplay.TotalMilliseconds + tsError.TotalMilliseconds + tsState.TotalMilliseconds) / 3)
                     If (iCommandTime + SetupValue + 40) > MAX_TIME_COMMAND_AND_DISPLAYUPDATE Then
                         bStopDisplayUpdate = True
                         isAlive = True
@@ -3077,7 +3077,7 @@ Public Class VirtualHandset
                     lastError = currentError
                 End If
 
-                tsTime = Now() - dtOldTimeValue
+                tsError = Now() - dtOldTimeValue
             End If
 
             ' Get state
