@@ -45,7 +45,7 @@ namespace Live.Stand.ViewModel.ViewModels
         /// Show and close commands have no can-execute check; they always run.
         /// </summary>
         public RelayCommand CloseAppCommand { get; set; }
-        public RelayCommand RaiseOnPropertyChangedCommand { get; set; }
+        public RelayCommand RaiseCanExecuteChangedCommand { get; set; }
 
         /************************ BASIC FUNCTIONALITIES ***********************/
 
@@ -80,7 +80,7 @@ namespace Live.Stand.ViewModel.ViewModels
 
         private static void CloseApp() => WindowManager.Instance.CloseApp();
 
-        private void RaiseOnPropertyChanged()
+        private void RaiseCanExecuteChanged()
         {
             ShowWindowCommand.RaiseCanExecuteChanged();
             CloseAppCommand.RaiseCanExecuteChanged();
@@ -91,7 +91,7 @@ namespace Live.Stand.ViewModel.ViewModels
             ShowWindowCommand = new RelayCommand(ShowWindow);
             CloseAppCommand = new RelayCommand(CloseApp);
 
-            RaiseOnPropertyChangedCommand = new RelayCommand(RaiseOnPropertyChanged);
+            RaiseCanExecuteChangedCommand = new RelayCommand(RaiseCanExecuteChanged);
         }
     }
 }
